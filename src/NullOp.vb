@@ -1,0 +1,7 @@
+''' <summary>
+''' Members take implicit values 0 and 1, so keep the order if values are stored.
+''' </summary>
+Public Enum NullOp
+    IsNull
+    IsNotNull
+End Enum
