@@ -54,7 +54,7 @@ Public MustInherit Class BusinessEntityBaseWithSavePattern
 
         ' CreatedBy and CreatedOn are only written for new records. The modified builder never
         ' adds them, so an update cannot overwrite the creation audit values.
-        If Me.PersistenceState = Foundation.IPersistenceState.PersistenceStateEnum.New Then
+        If Me.PersistenceState = Foundation.IPersistenceState.PersistenceStateEnum.Created Then
             SaveBuilder = New SaveCreatedSqlBuilder(Me)
             SaveBuilder.AddColumn(CreatedByDescriptor, Me.CreatedBy)
             SaveBuilder.AddColumn(CreatedOnDescriptor, Me.CreatedOn.ToUniversalTime()) 'All times are stored in UTC

@@ -98,6 +98,13 @@ Public Class BusinessEntityCollection(Of TBusinessEntity As BusinessEntityBase)
 		Return m_DeleteBucket IsNot Nothing AndAlso m_DeleteBucket.Any
 	End Function
 
+	Public ReadOnly Property HasPendingDeletes As Boolean
+		Get
+			' This reads the field, not DeleteBucket, so checking never allocates the list.
+			Return Me.m_DeleteBucket IsNot Nothing AndAlso Me.m_DeleteBucket.Any
+		End Get
+	End Property
+
 	''' <summary>
 	'''  The number of entities pending deletion in the collection.
 	''' </summary>

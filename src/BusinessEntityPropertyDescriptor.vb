@@ -231,6 +231,8 @@ Public Class BusinessEntityPropertyDescriptor
 
     Public Property EditableOffline() As Boolean
 
+    Public Property ReloadWhenLoading() As Boolean = True
+
     Public Property BusinessRequirement() As ValidationRequirementEnum
 
 #Disable Warning BC42301 ' XML comment block must immediately precede the language element to which it applies.

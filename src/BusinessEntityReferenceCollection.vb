@@ -43,6 +43,22 @@ Public Class BusinessEntityReferenceCollection(Of TBusinessEntity As BusinessEnt
 	End Property
 	Private m_InsertBucket As List(Of TBusinessEntity)
 
+	Public ReadOnly Property HasPendingInserts As Boolean
+		Get
+			Return Me.m_InsertBucket IsNot Nothing AndAlso Me.m_InsertBucket.Any
+		End Get
+	End Property
+
+	''' <summary>
+	''' This counts only InsertBucket entries, not Created items in the list.
+	''' </summary>
+	Public Overrides ReadOnly Property PendingInsertCount As Integer
+		Get
+			If Not HasPendingInserts Then Return 0
+			Return InsertBucket.Count
+		End Get
+	End Property
+
 	''' <summary>
 	''' Updates are not tracked for reference data, so this is always 0.
 	''' </summary>

@@ -51,7 +51,7 @@ Public Class CsPermissionReference : Inherits BusinessEntityBase
     Set(value As CsPermissionGroup)
       ' No change notification is raised here. The group can only be assigned while the record
       ' is being created.
-      If PersistenceState <> IPersistenceState.PersistenceStateEnum.PersistenceState_Creating Then Throw New Exception("Can only set PermissionGroup when creating.")
+      If PersistenceState <> IPersistenceState.PersistenceStateEnum.Created Then Throw New Exception("Can only set PermissionGroup when creating.")
 
       m_PermissionGroup = value
     End Set
@@ -68,7 +68,7 @@ Public Class CsPermissionReference : Inherits BusinessEntityBase
     End Get
 
     Set(value As CsPermission)
-      If PersistenceState <> IPersistenceState.PersistenceStateEnum.PersistenceState_Creating Then Throw New Exception("Can only set Permission when creating.")
+      If PersistenceState <> IPersistenceState.PersistenceStateEnum.Created Then Throw New Exception("Can only set Permission when creating.")
 
       m_Permission = value
     End Set

@@ -389,8 +389,8 @@ Protected Sub UpdateLogFileInformation()
           WriteTraceState = LogFile.WriteEntryEnum.Off
       Else
 
-          WriteTraceState = If(ProcessorState.LogFileThreadState.HasFlag(CsServiceIterationProcessorState.LogFileTheadStatEnum.TraceOn), LogFile.WriteEntryEnum.TurnOn, LogFile.WriteEntryEnum.TurnOff)
-          WriteWarningState = If(ProcessorState.LogFileThreadState.HasFlag(CsServiceIterationProcessorState.LogFileTheadStatEnum.WarningOn), LogFile.WriteEntryEnum.TurnOn, LogFile.WriteEntryEnum.TurnOff)
+          WriteTraceState = If(ProcessorState.LogFileThreadState.HasFlag(CsServiceIterationProcessorState.LogFileTheadStatEnum.TraceOn), LogFile.WriteEntryEnum.On, LogFile.WriteEntryEnum.Off)
+          WriteWarningState = If(ProcessorState.LogFileThreadState.HasFlag(CsServiceIterationProcessorState.LogFileTheadStatEnum.WarningOn), LogFile.WriteEntryEnum.On, LogFile.WriteEntryEnum.Off)
 
 
       End If

@@ -462,7 +462,7 @@ Public Class CsServiceIterationProcessorState
 
     Protected Overrides Function GetSaveBuilder() As SqlBuilder
         ' Rows must already exist in the table; this type only ever updates them.
-        If Me.PersistenceState = IPersistenceState.PersistenceStateEnum.PendingCreation Then Throw New NotSupportedException("Creating ThreadStates in BusinessCraft Gateway is not supported.")
+        If Me.PersistenceState = IPersistenceState.PersistenceStateEnum.Created Then Throw New NotSupportedException("Creating ThreadStates in BusinessCraft Gateway is not supported.")
 
         Dim saveBuilder As SqlBuilder = MyBase.GetSaveBuilder()
 

@@ -153,7 +153,7 @@ Public MustInherit Class CsServiceReference(Of TOnSiteObject As BusinessEntityBa
                 Return {SyncActionEnum.UpdateObject}
             End If
 
-        ElseIf Me.PersistenceState = IPersistenceState.PersistenceStateEnum.[New] Then
+        ElseIf Me.PersistenceState = IPersistenceState.PersistenceStateEnum.Created Then
             ' A reference still marked New has no saved row, so both the object and the reference
             ' are inserted.
             Return {SyncActionEnum.InsertObject, SyncActionEnum.InsertReference}
@@ -215,7 +215,7 @@ Public MustInherit Class CsServiceReference(Of TOnSiteObject As BusinessEntityBa
         Dim b = BusinessEntityBaseWithSavePattern.GetLoadBuilder(Of TServiceReference)()
 
         ' Registers the entity factory and maps the ID column into Element1 of the data key.
-        b.GetAndSetEntityFactory(Of Integer)(Function() New TServiceReference, False).AddDataKeyElement(IDDescriptor, Sub(dataKey, valueFromDatabase) dataKey.Element1 = valueFromDatabase)
+        b.GetAndSetEntityFactory(Of Integer)(Function() New TServiceReference, False).AddDataKeyElement(Of Integer)(IDDescriptor, Sub(dataKey, valueFromDatabase) dataKey.Element1 = valueFromDatabase)
         b.AddColumn(GracePeriodExpiryDescriptor, Sub(r, valueFromDatabase) r.GracePeriodExpiry = valueFromDatabase)
 
         Return b.GetSelf
@@ -224,7 +224,7 @@ Public MustInherit Class CsServiceReference(Of TOnSiteObject As BusinessEntityBa
     Protected Overrides Function GetSaveBuilder() As SqlBuilder
         Dim b = MyBase.GetSaveBuilder()
 
-        If Me.PersistenceState = IPersistenceState.PersistenceStateEnum.[New] Then
+        If Me.PersistenceState = IPersistenceState.PersistenceStateEnum.Created Then
             b.AddPostSaveFunction(Function(sqlConn As SqlConnection, sqlTrans As SqlTransaction) As Integer
                                       ' Reads the identity value for this table inside the same
                                       ' transaction, so ID is available after the save without a

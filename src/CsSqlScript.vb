@@ -1321,7 +1321,7 @@ Partial Public MustInherit Class CsSqlScript
 
     Public Function AddColumns() As List(Of SqlColumn)
       With CsSqlScript.CurrentlyRunningSqlScript
-        For Each column In m_Columns
+        For Each column As SqlColumn In m_Columns
           ' Each column is tested on its own. A rerun adds only the columns still missing and
           ' reports the rest as skipped.
           If Not CsSqlScript.Exists("SELECT NULL FROM SysColumns WHERE ID = OBJECT_ID('" & TableName & "') AND Name = '" & column.ColumnName & "'") Then
@@ -1409,7 +1409,7 @@ Partial Public MustInherit Class CsSqlScript
     Public Sub AlterColumns()
       With CsSqlScript.CurrentlyRunningSqlScript
         ' Columns that do not exist are skipped, not created.
-        For Each column In m_Columns
+        For Each column As SqlColumn In m_Columns
           If CsSqlScript.Exists("SELECT NULL FROM SysColumns WHERE ID = OBJECT_ID('" & TableName & "') AND Name = '" & column.ColumnName & "'") Then
             .OnPrint("Altering " & TableName & "." & column.ColumnName & " column.")
             ExecuteAlterColumnCommand(column)
@@ -1442,7 +1442,7 @@ Partial Public MustInherit Class CsSqlScript
 
     Public Sub DropColumns()
       With CsSqlScript.CurrentlyRunningSqlScript
-        For Each column In m_Columns
+        For Each column As SqlColumn In m_Columns
           ' A default constraint bound to the column is dropped first, because SQL Server refuses
           ' DROP COLUMN while a default depends on the column. It counts as one possible and one
           ' actual change only when it exists, so a column without a default adds no skipped
@@ -1925,9 +1925,9 @@ Partial Public MustInherit Class CsSqlScript
         ElseIf Not String.IsNullOrEmpty(m_ColumnName) Then
           commandTextBuilder.Append(m_ColumnName).Append(" ")
           If m_NullOperator.HasValue Then
-            commandTextBuilder.Append(If(m_NullOperator.Value = NullOp.IS_NULL, "IS NULL", "IS NOT NULL"))
+            commandTextBuilder.Append(If(m_NullOperator.Value = NullOp.IsNull, "IS NULL", "IS NOT NULL"))
           ElseIf m_Operator.HasValue Then
-            If m_Operator.Value = Op.EQ Then
+            If m_Operator.Value = Op.E Then
               commandTextBuilder.Append(" = ")
             ElseIf m_Operator.Value = Op.NE Then
               commandTextBuilder.Append(" <> ")

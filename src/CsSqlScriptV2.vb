@@ -1585,9 +1585,9 @@ Partial Public MustInherit Class CsSqlScriptV2
                 Dim parameters As New List(Of SqlParameter)
                 wherePredicate.Append(m_ColumnName).Append(" ")
                 If m_NullOperator.HasValue Then
-                    wherePredicate.Append(If(m_NullOperator.Value = NullOp.Null, "IS NULL", "IS NOT NULL"))
+                    wherePredicate.Append(If(m_NullOperator.Value = NullOp.IsNull, "IS NULL", "IS NOT NULL"))
                 ElseIf m_Operator.HasValue Then
-                    If m_Operator.Value = Op.EQ Then
+                    If m_Operator.Value = Op.E Then
                         wherePredicate.Append(" = ")
                     ElseIf m_Operator.Value = Op.NE Then
                         wherePredicate.Append(" <> ")

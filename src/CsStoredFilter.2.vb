@@ -34,7 +34,7 @@ Inherits BusinessEntityBase
 			' Assigning the current ID is a no-op in any state. Only a different ID needs the
 			' Created state.
 			If Not value = Me.m_StoredFilterControlID Then
-				If Me.PersistenceState <> PersistenceStateEnum.Created Then
+				If Me.PersistenceState <> IPersistenceState.PersistenceStateEnum.Created Then
 					Throw New InvalidOperationException("Can only set the " & StoredFilterControlIDDescriptor.Name & " when the PersistanceState = Created.")
 				End If
 				Me.OnPropertyChanging()
@@ -59,7 +59,7 @@ Inherits BusinessEntityBase
 			' The check compares references, so a different instance with the same ID still counts
 			' as a change and is refused after the first save.
 			If Not value Is Me.m_StoredFilter Then
-				If Me.PersistenceState <> PersistenceStateEnum.Created Then
+				If Me.PersistenceState <> IPersistenceState.PersistenceStateEnum.Created Then
 					Throw New InvalidOperationException("Can only set the " & StoredFilterDescriptor.Name & " when the PersistanceState = Created.")
 				End If
 				Me.OnPropertyChanging()
@@ -82,7 +82,7 @@ Inherits BusinessEntityBase
 
 			' Unlike the ID setter, this check runs before the equality test, so after the first
 			' save even assigning the current value throws.
-			If Not Me.PersistenceState = PersistenceStateEnum.Created Then
+			If Not Me.PersistenceState = IPersistenceState.PersistenceStateEnum.Created Then
 				Throw New ArgumentException("Cannot change the Control Name of an existing filter item.")
 			End If
 			' VB string comparison treats Nothing and "" as equal, so an all-blank value trimmed
@@ -106,7 +106,7 @@ Inherits BusinessEntityBase
 		Set(ByVal value As String)
 			If Not String.IsNullOrEmpty(value) Then value = value.Trim
 
-			If Not Me.PersistenceState = PersistenceStateEnum.Created Then
+			If Not Me.PersistenceState = IPersistenceState.PersistenceStateEnum.Created Then
 				Throw New ArgumentException("Cannot change the Control Property of an existing filter item.")
 			End If
 			If value <> Me.m_ControlProperty Then
@@ -213,7 +213,7 @@ Inherits BusinessEntityBase
 				Throw New ArgumentException("Cannot set " & StoredFilterCollectionItemIDDescriptor.Name & " to Guid.Empty.")
 			End If
 			If Not value = Me.m_StoredFilterCollectionItemID Then
-				If Me.PersistenceState <> PersistenceStateEnum.Created Then
+				If Me.PersistenceState <> IPersistenceState.PersistenceStateEnum.Created Then
 					Throw New InvalidOperationException("Can only set the " & StoredFilterCollectionItemIDDescriptor.Name & " when the PersistanceState = Created.")
 				End If
 				Me.OnPropertyChanging()
@@ -238,7 +238,7 @@ Inherits BusinessEntityBase
 			' The check compares references. Reassigning the same parent instance is a no-op in
 			' any state.
 			If Not value Is Me.m_StoredFilterControl Then
-				If Me.PersistenceState <> PersistenceStateEnum.Created Then
+				If Me.PersistenceState <> IPersistenceState.PersistenceStateEnum.Created Then
 					Throw New InvalidOperationException("Can only set the " & StoredFilterControlDescriptor.Name & " when the PersistanceState = Created.")
 				End If
 				Me.OnPropertyChanging()
@@ -284,7 +284,7 @@ Inherits BusinessEntityBase
 			If Not String.IsNullOrEmpty(value) Then value = value.Trim
 
 			' Any assignment after the first save throws, even one that matches the current value.
-			If Not Me.PersistenceState = PersistenceStateEnum.Created Then
+			If Not Me.PersistenceState = IPersistenceState.PersistenceStateEnum.Created Then
 				Throw New ArgumentException("Cannot change the Item Property of an existing filter collection item.")
 			End If
 			If value <> Me.m_ItemProperty Then
@@ -338,7 +338,7 @@ Inherits BusinessEntityBase
 				Throw New ArgumentException("Cannot set " & StoredFilterIDDescriptor.Name & " to Guid.Empty.")
 			End If
 			If Not value = Me.m_StoredFilterID Then
-				If Me.PersistenceState <> PersistenceStateEnum.Created Then
+				If Me.PersistenceState <> IPersistenceState.PersistenceStateEnum.Created Then
 					Throw New InvalidOperationException("Can only set the " & StoredFilterIDDescriptor.Name & " when the PersistanceState = Created.")
 				End If
 				Me.OnPropertyChanging()
@@ -361,7 +361,7 @@ Inherits BusinessEntityBase
 				Throw New ArgumentException("Cannot set " & QuickFilterOwnerIDDescriptor.Name & " to Guid.Empty.")
 			End If
 			If Not value = Me.m_QuickFilterOwnerID Then
-				If Me.PersistenceState <> PersistenceStateEnum.Created Then
+				If Me.PersistenceState <> IPersistenceState.PersistenceStateEnum.Created Then
 					Throw New InvalidOperationException("Can only set the " & QuickFilterOwnerIDDescriptor.Name & " when the PersistanceState = Created.")
 				End If
 				Me.OnPropertyChanging()
@@ -382,7 +382,7 @@ Inherits BusinessEntityBase
 		Set(ByVal value As String)
 			' The state is checked before trimming or comparing, so any assignment after the first
 			' save throws, including the current value.
-			If Not Me.PersistenceState = PersistenceStateEnum.Created Then
+			If Not Me.PersistenceState = IPersistenceState.PersistenceStateEnum.Created Then
 				Throw New InvalidOperationException("Can only set the " & FormNameDescriptor.Name & " when the PersistanceState = Created.")
 			End If
 			If Not String.IsNullOrEmpty(value) Then value = value.Trim

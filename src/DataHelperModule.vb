@@ -76,6 +76,7 @@ Public Module DataHelperModule
     ''' Builds literal SQL text. Only the listed types are accepted; others, such as Long or Double,
     ''' throw ArgumentException.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function GetSqlValueAsString(Of T)(value As T) As String
         If value Is Nothing OrElse DBNull.Value.Equals(value) Then
             Return "NULL"

@@ -34,7 +34,7 @@ Partial Public MustInherit Class DatabaseSchemaManagement
                 ' of the list.
                 sqlStatement.AppendLine(String.Format("CREATE TABLE {0}  (", Me.Table))
 
-                For Each column In Columns
+                For Each column As String In Columns
                     sqlStatement.AppendLine(String.Format("  {0},", column))
                 Next
                 sqlStatement.AppendLine([Constraint])
@@ -59,7 +59,7 @@ Partial Public MustInherit Class DatabaseSchemaManagement
 
                 sqlStatement.AppendLine(String.Format("CREATE TABLE {0}  (", Me.Table))
 
-                For Each column In Columns
+                For Each column As String In Columns
                     ' This comparison is by reference, so an earlier entry that is the same string
                     ' instance as the last one would also close the list.
                     If column IsNot Columns.Last Then

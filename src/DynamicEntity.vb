@@ -8,7 +8,7 @@ Imports System.Linq.Expressions
 ''' Binding sees declared, wrapped and run-time properties through the custom descriptor provider
 ''' instead of plain reflection.
 ''' </summary>
-<TypeDescriptionProvider(GetType(DynamicEntityDescriptionProvider))>
+<TypeDescriptionProvider(GetType(DynamicEntity.DynamicEntityDescriptionProvider))>
 Public Class DynamicEntity
   Implements IDataErrorInfo
   Implements IDataWarningInfo

@@ -12,4 +12,5 @@ Public Enum GatewayApplicationEnum
     TribecaInfinity = 2 ^ 5
     AchieveZoho = 2 ^ 6
     Homecorp = 2 ^ 7
+    SapEcmZaldatec = 2 ^ 8
 End Enum

@@ -21,6 +21,11 @@ Partial Public MustInherit Class IterationLog
 
    Protected MustOverride Function GetGatewayConnectivity() As ConnectivitySqlConnection
 
+   ''' <summary>
+   ''' The subclass hands in its event collections, one for each event type it logs.
+   ''' </summary>
+   Protected MustOverride Function GetLogEventCollections() As IEnumerable(Of IterationLogEventCollection)
+
    Public Shared ReadOnly IDDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of IterationLog, Long)(Function(l) l.ID)
    Public Shared ReadOnly IterationStartDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of IterationLog, DateTime)(Function(l) l.IterationStart)
    Public Shared ReadOnly IterationEndDescriptor As BusinessEntityPropertyDescriptor = BusinessEntityPropertyDescriptor.GetPropertyDescriptor(Of IterationLog, DateTime)(Function(l) l.IterationEnd)
@@ -281,7 +286,7 @@ Partial Public MustInherit Class IterationLog
       Dim sql = MyBase.GetSaveBuilder()
 
       ' ID column is automatically defined and may be omitted from the Insert - therefore added to Update only
-      If PersistenceState = IPersistenceState.PersistenceStateEnum.Insert Then
+      If PersistenceState = IPersistenceState.PersistenceStateEnum.Created Then
          ' After the insert, the identity is read on the same connection and transaction and
          ' cached in m_ID, so the ID getter works without a data key.
          sql.AddPostSaveFunction(Function(sqlConn, sqlTrans)

@@ -133,7 +133,7 @@ Public Class IterationLogEvent
 
         ' New rows send no ID column. The identity value is read afterwards, on the same
         ' connection and transaction, and cached in m_ID so ID works without a data key.
-        If Me.PersistenceState = IPersistenceState.PersistenceStateEnum.[New] Then
+        If Me.PersistenceState = IPersistenceState.PersistenceStateEnum.Created Then
             sqlBldr.AddPostSaveFunction(
             Function(sqlConn As SqlClient.SqlConnection, sqlTrans As SqlClient.SqlTransaction) As Integer
                 Using sqlCmd As New SqlClient.SqlCommand("SELECT IDENT_CURRENT('" & DatabaseTableName & "')", sqlConn, sqlTrans)

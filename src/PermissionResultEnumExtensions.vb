@@ -1,6 +1,7 @@
 #Region "Permission Result Methods"
 
 Public Module PermissionResultEnumExtensions
+  <System.Runtime.CompilerServices.Extension()>
   Public Function Contains(thisEnum As CsPermissionGroup.PermissionResultEnum, containsEnum As CsPermissionGroup.PermissionResultEnum) As Boolean
     ' True only when every bit of containsEnum is set. For example, 5 contains 4 and 1 but not
     ' 6. A containsEnum of 0 is always contained.

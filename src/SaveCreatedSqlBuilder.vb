@@ -20,7 +20,7 @@ Public Class SaveCreatedSqlBuilder : Inherits SqlBuilder
 
     ' The base constructor has already run with the entity. Any entity not in the Created state
     ' is rejected here.
-    If businessEntity.PersistenceState <> BusinessEntityBase.PersistenceStateEnum.Created Then
+    If businessEntity.PersistenceState <> IPersistenceState.PersistenceStateEnum.Created Then
       Throw New ArgumentException("The Business Entity must be in a Created Persistence State.")
     End If
   End Sub

@@ -1,0 +1,5 @@
+Public Enum ValidationRequirementEnum
+    None = 0
+    Mandatory
+    Preferred
+End Enum
