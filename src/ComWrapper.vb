@@ -63,8 +63,9 @@ Public Module ComWrapper
             End If
 
             ' ReleaseComObject decrements the wrapper's reference count once; the flag keeps
-            ' repeated Dispose calls from decrementing it again.
-            If (Not Me.m_IsDisposed And Me.m_ComObject IsNot Nothing) Then
+            ' repeated Dispose calls from decrementing it again. An object that is not a COM
+            ' object has nothing to release.
+            If (Not Me.m_IsDisposed And Me.m_ComObject IsNot Nothing) AndAlso Marshal.IsComObject(Me.m_ComObject) Then
                 Marshal.ReleaseComObject(Me.m_ComObject)
             End If
 

@@ -438,7 +438,7 @@ Public Module DataGridViewRowsExporter
 
         ' Rows with equal summary formatting are combined and formatted in a single call.
         For Each formattingGroup In formattedCellRowGroup.GroupBy(Function(r) r.Formatting)
-            Dim rangeWrappers As New List(Of ComWrapper.eo(Of Excel.Range))
+            Dim rangeWrappers As New List(Of ComWrapper.ComWrapper(Of Excel.Range))
             For Each item In formattingGroup
                 ' Each row range starts at startColumnIndex and spans ItemCount cells, so a row's
                 ' cells are taken to fill adjacent columns.
@@ -572,8 +572,8 @@ Public Module DataGridViewRowsExporter
     ''' <param name="excelApplication">The excel application pointer.</param>
     ''' <param name="rangesToCombine">The ranges to combine.</param>
     ''' <returns></returns>
-    Private Function BulkCombineRanges(excelApplication As Excel.Application, rangesToCombine As List(Of ComWrapper.eo(Of Excel.Range))) As ComWrapper.eo(Of Excel.Range)
-        Dim CombinedRangeWithOutCurrent As Func(Of Integer, ComWrapper.eo(Of Excel.Range), ComWrapper.eo(Of Excel.Range))
+    Private Function BulkCombineRanges(excelApplication As Excel.Application, rangesToCombine As List(Of ComWrapper.ComWrapper(Of Excel.Range))) As ComWrapper.ComWrapper(Of Excel.Range)
+        Dim CombinedRangeWithOutCurrent As Func(Of Integer, ComWrapper.ComWrapper(Of Excel.Range), ComWrapper.ComWrapper(Of Excel.Range))
         ' The delegate is declared before it is assigned so that the lambda can call itself.
         CombinedRangeWithOutCurrent = Function(startingPoint, currentRange)
                                           If startingPoint >= rangesToCombine.Count Then
@@ -752,10 +752,9 @@ Public Module DataGridViewRowsExporter
         Inherits ExcelColumn
 
         Public Sub New(linkedPropertyDescriptor As BusinessEntityPropertyDescriptor, displayIndex As Integer, Optional format As String = Nothing)
-            ' The column's ExpectedType is String, so the recordset field is text and only string
-            ' or enum property values reach the sheet. The cell style still uses the property's
-            ' own type for its number format. The width is fixed at 100.
-            Me.New(linkedPropertyDescriptor.FriendlyName, GetType(String), New ExcelColumnFormatting(format, GetType(String)), New ExcelColumnFormatting(format, linkedPropertyDescriptor.Type), displayIndex, linkedPropertyDescriptor.Name, 100, False)
+            ' The column's ExpectedType is the property's own type, so the recordset field takes
+            ' its values as they are. The width is fixed at 100.
+            Me.New(linkedPropertyDescriptor.FriendlyName, linkedPropertyDescriptor.Type, New ExcelColumnFormatting(format, GetType(String)), New ExcelColumnFormatting(format, linkedPropertyDescriptor.Type), displayIndex, linkedPropertyDescriptor.Name, 100, False)
         End Sub
         Public Sub New(headerText As String, expectedType As Type, headerCellStyle As ExcelColumnFormatting, defaultCellStyle As ExcelColumnFormatting, index As Integer, databoundPropertyName As String, width As Integer, isFrozen As Boolean)
             MyBase.New(headerText, expectedType, headerCellStyle, defaultCellStyle, index, width, isFrozen)
