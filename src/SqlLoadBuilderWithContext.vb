@@ -347,6 +347,9 @@ Public Class SqlLoadBuilderWithContext(Of TBusinessEntity As BusinessEntityBase)
                 ' The failing SQL is traced before the exception goes up to the caller.
                 LogFile.EnterTrace("LoadBuilder.Load", command.CommandText)
                 Throw ex
+            Finally
+                ' The builder keeps its parameters, so they are freed for the next Load.
+                command.Parameters.Clear()
             End Try
         End Using
         ' If cancelled but CancelLoadData is False, entities still get EndLoadEntity when

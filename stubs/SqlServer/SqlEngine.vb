@@ -419,6 +419,7 @@ Public Class SqlEngine
     Private Function Query(tokens As List(Of Token), variables As Dictionary(Of String, Object)) As StatementResult
         Dim rewritten = Rewrite(tokens)
         Dim sql = String.Join(" ", rewritten.Select(Function(t) t.Text))
+        If Environment.GetEnvironmentVariable("STANDIN_TRACE") IsNot Nothing Then IO.File.AppendAllText("/tmp/trace.log", "SQL: " & sql & " -- " & String.Join(", ", variables.Select(Function(v) v.Key & "=" & Convert.ToString(v.Value))) & vbLf)
         Dim result As New StatementResult With {.Command = tokens(0).Text.ToUpperInvariant}
         If result.Command = "WITH" Then result.Command = If(tokens.FirstOrDefault(Function(t) t.Is("INSERT", "UPDATE", "DELETE")), tokens(0)).Text.ToUpperInvariant
         Try
@@ -437,7 +438,7 @@ Public Class SqlEngine
                 End Using
             End Using
         Catch ex As SqliteException
-            Throw New SqlServerError(If(ex.Message.Contains("no such table"), 208, 50000), ex.Message & " (SQL: " & sql & ")")
+            Throw New SqlServerError(If(ex.Message.Contains("no such table"), 208, 50000), ex.Message.Replace(vbLf, ": ") & " (SQL: " & sql & ")")
         End Try
         Return result
     End Function

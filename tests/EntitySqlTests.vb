@@ -1,0 +1,92 @@
+Imports System.Data.SqlClient
+
+<Collection("SQL Server")>
+Public Class EntitySqlTests
+    Private ReadOnly m_Sql As SqlServerFixture
+
+    Public Sub New(sql As SqlServerFixture)
+        m_Sql = sql
+        m_Sql.Execute("IF OBJECT_ID(N'dbo.Widget', N'U') IS NOT NULL DROP TABLE [dbo].[Widget]; " & Widget.CREATE_TABLE)
+    End Sub
+
+    Private Function Open() As SqlConnection
+        Dim conn = m_Sql.GetConnectivity().GetSqlConnection()
+        conn.Open()
+        Return conn
+    End Function
+
+    Private Function Scalar(conn As SqlConnection, sql As String) As Object
+        Using cmd As New SqlCommand(sql, conn)
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub E8_SaveInsertsUpdatesChangedColumnsAndDeletesByKey()
+        Using conn = Open()
+            Dim first As New Widget(101, "Bolt", 1.25D) With {.Made = #2026-02-03 04:05:06#, .Active = True}
+            Dim second As New Widget(102, "Nut", 0.5D)
+            Assert.Equal(2, BusinessEntityBaseWithSavePattern.SaveEntities({first, second}, conn))
+            first.EndSaveEntity() : second.EndSaveEntity()
+            Assert.Equal(IPersistenceState.PersistenceStateEnum.Unchanged, first.PersistenceState)
+
+            first.Name = "Big bolt"
+            Assert.Equal("Name", first.GetChangedProperties())
+            m_Sql.Execute("UPDATE Widget SET Price = 9 WHERE ID = 101")
+            Assert.Equal(1, first.SaveEntity(conn))
+            first.EndSaveEntity()
+            Assert.Equal("Big bolt", Scalar(conn, "SELECT Name FROM Widget WHERE ID = 101"))
+            Assert.Equal(9D, CDec(Scalar(conn, "SELECT Price FROM Widget WHERE ID = 101")))
+
+            Dim loaded = New BusinessEntityCollection(Of Widget)
+            loaded.AddRangeFromDatabase(Widget.LoadAll(conn))
+            loaded.Remove(loaded.Single(Function(w) w.ID = 102))
+            Assert.Equal(1, loaded.PendingDeleteCount)
+            Assert.Equal(1, BusinessEntityBaseWithSavePattern.Save(loaded, conn))
+            loaded.EndSaveEntities()
+            Assert.Equal(1, CInt(Scalar(conn, "SELECT COUNT(*) FROM Widget")))
+            Assert.False(loaded.HasPendingDeletes)
+
+            Dim blank As New Widget(103, Nothing, 1D)
+            Assert.Throws(Of InvalidOperationException)(Sub() blank.SaveEntity(conn))
+            Assert.Equal(1, CInt(Scalar(conn, "SELECT COUNT(*) FROM Widget")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub E8_NewEntityWithUpsertInsertsOnlyWhenTheKeyIsFree()
+        Using conn = Open()
+            Assert.Equal(1, New Widget(111, "Gear", 3D).SaveEntity(conn))
+            Dim again As New Widget(111, "Other gear", 4D) With {.UpsertOnSave = True}
+            again.SaveEntity(conn)
+            Assert.Equal("Gear", Scalar(conn, "SELECT Name FROM Widget WHERE ID = 111"))
+            Dim fresh As New Widget(112, "Cog", 5D) With {.UpsertOnSave = True}
+            Assert.Equal(1, fresh.SaveEntity(conn))
+            Assert.Equal(2, CInt(Scalar(conn, "SELECT COUNT(*) FROM Widget")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub E9_LoadRegistersEntitiesAndReloadMergesIntoTheSameInstances()
+        m_Sql.Execute("INSERT INTO Widget (ID, Name, Price, Made, Active) VALUES (121, 'Axle', 7.5, '2026-05-06 07:08:09', 1), (122, 'Hub', 2, NULL, 0)")
+        Using conn = Open()
+            Dim builder = Widget.GetWidgetLoadBuilder()
+            builder.WhereBuilder.Where(Widget.PriceDescriptor, Op.NE, 0D)
+            Dim widgets = builder.Load(conn).OrderBy(Function(w) w.ID).ToList
+            Assert.Equal({"Axle", "Hub"}, widgets.Select(Function(w) w.Name))
+            Assert.Equal(#2026-05-06 07:08:09#, widgets(0).Made.Value)
+            Assert.Null(widgets(1).Made)
+            Assert.True(widgets(0).Active)
+            Assert.Equal(IPersistenceState.PersistenceStateEnum.Unchanged, widgets(0).PersistenceState)
+            Dim key As New DataKey(Of Integer)
+            key.Element1 = key.GetNewElement(Widget.IDDescriptor, 121)
+            Assert.Same(widgets(0), DataContext.GetEntity(Of Widget)(key))
+
+            m_Sql.Execute("UPDATE Widget SET Name = 'Long axle' WHERE ID = 121")
+            Dim reloaded = builder.Load(conn)
+            Assert.Same(widgets(0), reloaded.Single(Function(w) w.ID = 121))
+            Assert.Equal("Long axle", widgets(0).Name)
+            Assert.Equal(IPersistenceState.PersistenceStateEnum.Unchanged, widgets(0).PersistenceState)
+        End Using
+    End Sub
+End Class
