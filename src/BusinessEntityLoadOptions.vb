@@ -321,7 +321,8 @@ Public MustInherit Class BusinessEntityLoadOptions
             ' call order and never repeat within one query.
             Static seq As Int32 = 1
 
-            Dim param As New SqlParameter("@P" & seq.ToString, value)
+            ' Nothing goes as DBNull: a parameter whose Value is Nothing is not sent at all.
+            Dim param As New SqlParameter("@P" & seq.ToString, If(value, DBNull.Value))
 
             FilterParameters.Add(param)
 

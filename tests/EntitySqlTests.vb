@@ -89,4 +89,26 @@ Public Class EntitySqlTests
             Assert.Equal(IPersistenceState.PersistenceStateEnum.Unchanged, widgets(0).PersistenceState)
         End Using
     End Sub
+    <Fact>
+    Public Sub E10_FilterTableNarrowsALoadAndIsDroppedOnDispose()
+        m_Sql.Execute("INSERT INTO Widget (ID, Name, Price, Made, Active) VALUES (131, 'Kept', 1, '2026-03-01', 1), (132, 'Skip', 1, '2026-03-02', 1), (133, 'Late', 1, '2027-03-01', 1), (134, 'Undated', 1, NULL, 1)")
+        Dim range As New DateRangePickerState With {.DateType = DateRangePickerState.DateTypeEnum.BetweenDateAndDate, .Date1 = #2026-01-01#, .Date2 = #2026-12-31#, .Active = True}
+        Dim options As New WidgetLoadOptions With {.MadeRange = range, .UseNotName = True, .NotName = "Skip", .CreatePrimaryKeyOnTempTable = True,
+            .Linked = New WidgetLoadOptions With {.UseNotName = True, .NotName = "Late"}}
+        Using conn = Open()
+            Dim builder = Widget.GetWidgetLoadBuilder()
+            Using table = options.CreateAndPopulateFilterTable(conn)
+                builder.DatabaseTableJoinQuery = "INNER JOIN " & table.FilterTableName & " f ON f.ID = t.ID"
+                Assert.Equal({131}, builder.Load(conn).Select(Function(w) w.ID))
+            End Using
+            Assert.False(options.WasFilterTableCreated)
+            Assert.True(IsDBNull(Scalar(conn, "SELECT OBJECT_ID(N'tempdb.." & options.FilterTableName & "', N'U')")))
+            Assert.True(IsDBNull(Scalar(conn, "SELECT OBJECT_ID(N'tempdb.." & options.Linked.FilterTableName & "', N'U')")))
+
+            Dim noName As New WidgetLoadOptions With {.UseNotName = True, .NotName = Nothing}
+            Using table = noName.CreateAndPopulateFilterTable(conn)
+                Assert.Equal(0, CInt(Scalar(conn, "SELECT COUNT(*) FROM " & table.FilterTableName)))
+            End Using
+        End Using
+    End Sub
 End Class

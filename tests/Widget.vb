@@ -119,3 +119,31 @@ Public Class Widget
         Return GetWidgetLoadBuilder().Load(conn).OrderBy(Function(w) w.ID).ToList
     End Function
 End Class
+
+''' <summary>Load options of the tests' own over Widget: a date range on Made, a name to leave out, and linked options.</summary>
+Public Class WidgetLoadOptions
+    Inherits BusinessEntityLoadOptions
+
+    Public Property MadeRange As DateRangePickerState
+    Public Property UseNotName As Boolean
+    Public Property NotName As String
+    Public Property Linked As WidgetLoadOptions
+
+    Protected Overrides Function GetSqlCommand() As SqlCommand
+        Return New SqlCommand
+    End Function
+
+    Protected Overrides Function GetLinkedLoadOptions() As IEnumerable(Of BusinessEntityLoadOptions)
+        Return If(Linked Is Nothing, {}, {Linked})
+    End Function
+
+    Protected Overrides Function GetPopulatedQueryBuilder() As LoadOptionsQueryBuilder
+        Dim qb = MyBase.GetPopulatedQueryBuilder()
+        qb.PrimaryTable = New LoadOptionsQueryBuilderTable With {.TableName = "Widget", .TableAlias = "w"}
+        qb.PrimaryKeyColumns.Add(Widget.IDDescriptor)
+        qb.AddDateRangeFilter(Widget.MadeDescriptor, MadeRange)
+        If UseNotName Then qb.AddNotEqualsFilter(Widget.NameDescriptor, NotName)
+        If Linked IsNot Nothing Then qb.AddFilter("w.ID IN (SELECT ID FROM " & Linked.FilterTableName & ")")
+        Return qb
+    End Function
+End Class

@@ -418,16 +418,18 @@ Public Class SqlEngine
 
     Private Function Query(tokens As List(Of Token), variables As Dictionary(Of String, Object)) As StatementResult
         Dim rewritten = Rewrite(tokens)
-        Dim sql = String.Join(" ", rewritten.Select(Function(t) t.Text))
+        ' Variables go to SQLite as @v0, @v1 ...: T-SQL names may hold characters (#) that SQLite's don't.
+        Dim names = rewritten.Where(Function(t) t.Kind = TokenKind.Var).Select(Function(t) t.Text).Distinct(StringComparer.OrdinalIgnoreCase).ToList
+        Dim sql = String.Join(" ", rewritten.Select(Function(t) If(t.Kind = TokenKind.Var, "@v" & names.FindIndex(Function(n) n.Equals(t.Text, StringComparison.OrdinalIgnoreCase)), t.Text)))
         If Environment.GetEnvironmentVariable("STANDIN_TRACE") IsNot Nothing Then IO.File.AppendAllText("/tmp/trace.log", "SQL: " & sql & " -- " & String.Join(", ", variables.Select(Function(v) v.Key & "=" & Convert.ToString(v.Value))) & vbLf)
         Dim result As New StatementResult With {.Command = tokens(0).Text.ToUpperInvariant}
         If result.Command = "WITH" Then result.Command = If(tokens.FirstOrDefault(Function(t) t.Is("INSERT", "UPDATE", "DELETE")), tokens(0)).Text.ToUpperInvariant
         Try
             Using cmd As New SqliteCommand(sql, m_Connection)
-                For Each name In rewritten.Where(Function(t) t.Kind = TokenKind.Var).Select(Function(t) t.Text).Distinct(StringComparer.OrdinalIgnoreCase)
+                For i = 0 To names.Count - 1
                     Dim value As Object = Nothing
-                    If Not variables.TryGetValue(name, value) Then Throw New SqlServerError(137, "Must declare the scalar variable """ & name & """.")
-                    cmd.Parameters.Add(New SqliteParameter(name, ToSqlite(value)))
+                    If Not variables.TryGetValue(names(i), value) Then Throw New SqlServerError(137, "Must declare the scalar variable """ & names(i) & """.")
+                    cmd.Parameters.Add(New SqliteParameter("@v" & i, ToSqlite(value)))
                 Next
                 Using reader = cmd.ExecuteReader()
                     If reader.FieldCount > 0 Then

@@ -167,11 +167,12 @@ Friend Class ParameterReader
         Return Encoding.Unicode.GetString(Bytes(count * 2))
     End Function
 
+    ''' <summary>A parameter as (name, value); the value is Nothing where the client asks for the default (a .NET null).</summary>
     Public Function Parameter() As Tuple(Of String, Object)
         Dim name = Chars([Byte]())
-        [Byte]()
-        Dim type = [Byte]()
-        Return Tuple.Create(name, Value(type))
+        Dim isDefault = ([Byte]() And 2) <> 0
+        Dim value = Me.Value([Byte]())
+        Return Tuple.Create(name, If(isDefault, Nothing, value))
     End Function
 
     Private Function Value(type As Byte) As Object

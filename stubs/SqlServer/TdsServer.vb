@@ -237,7 +237,7 @@ Friend Class TdsSession
                     If Not isExecuteSql Then Throw New SqlServerError(2812, "The stand-in runs sp_executesql only.")
                     Dim sql = CStr(values(0).Item2)
                     Dim declarations = If(values.Count > 1, CStr(values(1).Item2), "")
-                    Dim parameters = values.Skip(2).ToDictionary(Function(v) v.Item1, Function(v) v.Item2, StringComparer.OrdinalIgnoreCase)
+                    Dim parameters = values.Skip(2).Where(Function(v) v.Item2 IsNot Nothing).ToDictionary(Function(v) v.Item1, Function(v) v.Item2, StringComparer.OrdinalIgnoreCase)
                     For Each declared In SqlEngine.Tokenize(declarations).Where(Function(t) t.Kind = SqlEngine.TokenKind.Var)
                         If Not parameters.ContainsKey(declared.Text) Then
                             Throw New SqlServerError(8178, "The parameterized query '(" & declarations & ")" & sql & "' expects the parameter '" & declared.Text & "', which was not supplied.")
