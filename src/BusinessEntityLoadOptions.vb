@@ -263,7 +263,7 @@ Public MustInherit Class BusinessEntityLoadOptions
 
             ' The semicolon is required because SQL Server needs the statement before a WITH
             ' clause to be terminated.
-            sb.AppendLine("CREATE TABLE <FilterTable> (<FilterTableColumnsSchema>[, MeetsFilterCriteria]);")
+            sb.AppendLine("CREATE TABLE <FilterTable> (<FilterTableColumnsSchema>[, MeetsFilterCriteria][ PRIMARY KEY]);")
             sb.AppendLine("[WITH cte]")
             sb.AppendLine("INSERT INTO  <FilterTable>")
             ' DISTINCT keeps one row per key when joins multiply rows. This matters when the key
@@ -286,9 +286,9 @@ Public MustInherit Class BusinessEntityLoadOptions
 
             End If
 
-            ' For example, a column "ItemID" typed SqlDbType.Int becomes "ItemID Int[ PRIMARY KEY]
-            ' NOT NULL" until the marker is replaced.
-            Dim pkColList = PrimaryKeyColumns.Select(Function(bepd) String.Format("{0} {1}[ PRIMARY KEY] NOT NULL",
+            ' For example, a column "ItemID" typed SqlDbType.Int becomes "ItemID Int NOT NULL". The
+            ' key columns together form one PRIMARY KEY, put after the columns.
+            Dim pkColList = PrimaryKeyColumns.Select(Function(bepd) String.Format("{0} {1} NOT NULL",
                                                                                    bepd.DatabaseColumnName,
                                                                                    bepd.DatabaseType.ToString))
 
@@ -296,12 +296,11 @@ Public MustInherit Class BusinessEntityLoadOptions
             ' Nothing removes the marker.
             sb.Replace("[WITH cte]", If(CteStatements.Any(), "WITH " & String.Join("," & Environment.NewLine, CteStatements).Trim(","c), Nothing))
             ' These replacements run after joins and filters are appended, so placeholders inside
-            ' filter strings get resolved too. "[ PRIMARY KEY]" must be replaced after the column
-            ' schema is inserted.
+            ' filter strings get resolved too.
             sb.Replace("<FilterTable>", LoadOptions.FilterTableName)
             sb.Replace("<FilterTableColumnsSchema>", String.Join(", ", pkColList))
             sb.Replace("<FilterTableColumns>", String.Join(", ", PrimaryKeyColumns.Select(Function(bepd) PrimaryTable.TableAlias & "." & bepd.DatabaseColumnName)))
-            sb.Replace("[ PRIMARY KEY]", If(LoadOptions.CreatePrimaryKeyOnTempTable, " PRIMARY KEY", String.Empty))
+            sb.Replace("[ PRIMARY KEY]", If(LoadOptions.CreatePrimaryKeyOnTempTable, ", PRIMARY KEY (" & String.Join(", ", PrimaryKeyColumns.Select(Function(bepd) bepd.DatabaseColumnName)) & ")", String.Empty))
             ' When enabled, this adds ", MeetsFilterCriteria Bit NOT NULL", and every inserted row
             ' gets the value 1.
             sb.Replace("[, MeetsFilterCriteria]", If(LoadOptions.IncludeMeetsFilterCriteriaColumn, ", " & IncludeMeetsFilterCriteriaColumnDescriptor.DatabaseColumnName & " " & IncludeMeetsFilterCriteriaColumnDescriptor.DatabaseType.ToString & " NOT NULL", String.Empty))

@@ -111,4 +111,31 @@ Public Class EntitySqlTests
             End Using
         End Using
     End Sub
+    <Fact>
+    Public Sub E11_DomainLateLoadsItsCodesAndSavesThemAfterItself()
+        m_Sql.Execute("IF OBJECT_ID(N'TestCode') IS NOT NULL DROP TABLE TestCode; IF OBJECT_ID(N'TestDomain') IS NOT NULL DROP TABLE TestDomain; " & TestCode.CREATE_TABLE & "; " & TestDomain.CREATE_TABLE)
+        m_Sql.Execute("INSERT INTO TestDomain VALUES (7, 'Colours', NULL, 1); INSERT INTO TestDomain VALUES (8, 'Sizes', NULL, 1); " &
+                      "INSERT INTO TestCode (DomainNumber, CodeNumber, Name, Active) VALUES (7, 1, 'Red', 1), (7, 2, 'Green', 1), (8, 1, 'Small', 1)")
+        TestDomain.Connectivity = m_Sql.GetConnectivity()
+        Using conn = Open()
+            Dim colours = TestDomain.LoadAll(conn).Single(Function(d) d.DomainNumber = 7)
+            Assert.Equal("Green", colours.GetCode(2).Name)
+            Assert.Equal({1, 2}, colours.Codes.Select(Function(c) c.CodeNumber).OrderBy(Function(n) n))
+            Assert.Null(colours.GetCode(3))
+
+            m_Sql.Execute("UPDATE TestCode SET Name = 'Lime' WHERE DomainNumber = 7 AND CodeNumber = 2")
+            Dim green = colours.GetCode(2)
+            colours.ReloadCodes(conn)
+            Assert.Same(green, colours.GetCode(2))
+            Assert.Equal("Lime", green.Name)
+
+            colours.Name = "Colors"
+            green.Name = "Olive"
+            Assert.Equal(2, colours.SaveEntity(conn))
+            colours.EndSaveEntity()
+            Assert.Equal(IPersistenceState.PersistenceStateEnum.Unchanged, green.PersistenceState)
+            Assert.Equal("Colors", CStr(Scalar(conn, "SELECT Name FROM TestDomain WHERE DomainNumber = 7")))
+            Assert.Equal("Olive", CStr(Scalar(conn, "SELECT Name FROM TestCode WHERE DomainNumber = 7 AND CodeNumber = 2")))
+        End Using
+    End Sub
 End Class
