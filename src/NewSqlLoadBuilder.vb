@@ -609,7 +609,7 @@ Public MustInherit Class NewSqlLoadBuilder(Of TBusinessEntity As BusinessEntityB
           dataVersionReader.Read()
 
           'Get the pre-existing ReloadPersistenceCollection entities
-          Dim existingBusinessEntities As List(Of TBusinessEntity) = Me.ReloadPersistenceCollection.Where(Function(be) be.PersistenceState <> IPersistenceState.PersistenceStateEnum.Unchanged).ToList
+          Dim existingBusinessEntities As List(Of TBusinessEntity) = Me.ReloadPersistenceCollection.Where(Function(be) be.PersistenceState <> IPersistenceState.PersistenceStateEnum.Created).ToList
 
           'Test the number of records in the database against the number in our collection.
           Dim databaseRecordCount As Integer = dataVersionReader.GetInt32(dataVersionReader.GetOrdinal("RecordCount"))
@@ -769,9 +769,9 @@ Public MustInherit Class NewSqlLoadBuilder(Of TBusinessEntity As BusinessEntityB
           Dim concreteTypeOfBusinessEntity As Type = businessEntity.GetType
 
           If BeginLoadEntity Then
-            ' Entities in the Unchanged state start a fresh load; any other state goes through
+            ' Entities in the Created state start a fresh load; any other state goes through
             ' BeginReloadEntity.
-            If businessEntity.PersistenceState = IPersistenceState.PersistenceStateEnum.Unchanged Then
+            If businessEntity.PersistenceState = IPersistenceState.PersistenceStateEnum.Created Then
               businessEntity.BeginLoadEntity()
             Else
               businessEntity.BeginReloadEntity()
@@ -935,7 +935,7 @@ Public MustInherit Class NewSqlLoadBuilder(Of TBusinessEntity As BusinessEntityB
       PropertyDescriptorInternalFunction = Expression.Lambda(Of Func(Of Type, String, BusinessEntityPropertyDescriptor)) _
                                            (
                                              Expression.Call(
-                                               GetType(BusinessEntityPropertyDescriptor).GetMethod("GetPropertyDescriptorFromTypeAndPropertyName", BindingFlags.NonPublic Or BindingFlags.Static),
+                                               GetType(BusinessEntityPropertyDescriptor).GetMethod("GetPropertyDescriptorFromTypeAndPropertyName", BindingFlags.Public Or BindingFlags.Static),
                                                typeExpression,
                                                propertyNameExpression),
                                              {typeExpression, propertyNameExpression}

@@ -138,4 +138,51 @@ Public Class EntitySqlTests
             Assert.Equal("Olive", CStr(Scalar(conn, "SELECT Name FROM TestCode WHERE DomainNumber = 7 AND CodeNumber = 2")))
         End Using
     End Sub
+    <Fact>
+    Public Sub E12_NestedSqlLoadBuilderLoadsOnItsOwnConnectionAndReloadsIntoAList()
+        m_Sql.Execute("INSERT INTO Widget (ID, Name, Price, Active) VALUES (141, 'Lever', 1.5, 1), (142, 'Spring', 2.5, 1)")
+        Dim connectivity = m_Sql.GetConnectivity()
+        Dim widgets = Widget.LoadWithOlderBuilder(connectivity, inParallel:=False).OrderBy(Function(w) w.ID).ToList
+        Assert.Equal({"Lever", "Spring"}, widgets.Select(Function(w) w.Name))
+        Assert.Equal(1.5D, widgets(0).Price)
+        Assert.Equal(2, Widget.LoadWithOlderBuilder(connectivity, inParallel:=True).Count)
+
+        m_Sql.Execute("UPDATE Widget SET Name = 'Long lever' WHERE ID = 141; DELETE FROM Widget WHERE ID = 142; INSERT INTO Widget (ID, Name, Price, Active) VALUES (143, 'Cam', 3, 1)")
+        Dim list As New BusinessEntityCollection(Of Widget)(widgets)
+        Widget.LoadWithOlderBuilder(connectivity, inParallel:=False, reloadInto:=list)
+        Assert.Equal({141, 143}, list.Select(Function(w) w.ID).OrderBy(Function(id) id))
+        Assert.Same(widgets(0), list.Single(Function(w) w.ID = 141))
+        Assert.Equal("Long lever", widgets(0).Name)
+    End Sub
+
+    ''' <summary>Writes widgets with their row versions, given as (ID, name, version) triples.</summary>
+    Private Sub SetVersions(conn As SqlConnection, ParamArray values() As Object)
+        For i = 0 To values.Length - 1 Step 3
+            Using cmd As New SqlCommand("DELETE FROM Widget WHERE ID = @ID; INSERT INTO Widget (ID, Name, Price, Active, DataVersion) VALUES (@ID, @Name, 1, 1, @Version)", conn)
+                cmd.Parameters.AddWithValue("@ID", values(i))
+                cmd.Parameters.AddWithValue("@Name", values(i + 1))
+                cmd.Parameters.AddWithValue("@Version", BitConverter.GetBytes(CULng(values(i + 2))).Reverse.ToArray)
+                cmd.ExecuteNonQuery()
+            End Using
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub E12_NewSqlLoadBuilderMergesAndSkipsALoadWhenTheDataVersionIsUnchanged()
+        m_Sql.Execute("IF OBJECT_ID(N'dbo.Widget', N'U') IS NOT NULL DROP TABLE [dbo].[Widget]; " & Widget.CREATE_TABLE.Replace("[Active] [bit] NOT NULL", "[Active] [bit] NOT NULL, [DataVersion] rowversion"))
+        Using conn = Open()
+            SetVersions(conn, 151, "Pin", 1, 152, "Clip", 2)
+            Dim collection As New BusinessEntityCollection(Of Widget)
+            Assert.Equal(2, Widget.LoadWithNewBuilder(conn, collection).Count)
+            Assert.Equal({"Pin", "Clip"}, collection.OrderBy(Function(w) w.ID).Select(Function(w) w.Name))
+            Assert.Null(Widget.LoadWithNewBuilder(conn, collection))
+
+            SetVersions(conn, 151, "Big pin", 3)
+            Dim pin = collection.Single(Function(w) w.ID = 151)
+            Widget.LoadWithNewBuilder(conn, collection)
+            Assert.Same(pin, collection.Single(Function(w) w.ID = 151))
+            Assert.Equal("Big pin", pin.Name)
+            Assert.Equal(2, collection.Count)
+        End Using
+    End Sub
 End Class

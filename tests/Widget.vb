@@ -115,6 +115,44 @@ Public Class Widget
         Return builder
     End Function
 
+    ''' <summary>The row version of the older NewSqlLoadBuilder's DataVersion check.</summary>
+    Private m_DataVersion As ULong
+
+    ''' <summary>The older nested load builder: the caller gives it a connection through SqlConnection.</summary>
+    Private Class WidgetSqlLoadBuilder
+        Inherits SqlLoadBuilder(Of Widget)
+        Public Property Connectivity As ConnectivitySqlConnection
+        Protected Overrides ReadOnly Property SqlConnection As SqlConnection
+            Get
+                Return Connectivity.GetSqlConnection()
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>Loads with the nested SqlLoadBuilder on its own connection, in parallel or not, or reloads into the list given.</summary>
+    Public Shared Function LoadWithOlderBuilder(connectivity As ConnectivitySqlConnection, inParallel As Boolean, Optional reloadInto As IList(Of Widget) = Nothing) As IList(Of Widget)
+        Dim builder As New WidgetSqlLoadBuilder With {.Connectivity = connectivity, .SqlTable = "Widget", .BusinessEntityConstructorFunction = Function() New Widget, .ReloadBaseCollection = reloadInto}
+        builder.AddMethod(Of Widget, Integer)(Sub(w, value) w.m_ID = value, IDDescriptor, 0, SqlLoadBuilder(Of Widget).LoadOptionsEnum.LoadOnce)
+        builder.AddProperty(Of String, Widget)(Sub(w, value) w.Name = value)
+        builder.AddProperty(Of Decimal, Widget)(Sub(w, value) w.Price = value)
+        builder.SetReloadLookupDictionaryKeyFunction(Function(w) w.ID, IDDescriptor)
+        Return If(inParallel, builder.ParallelLoad(), builder.Load())
+    End Function
+
+    Private Class WidgetNewSqlLoadBuilder
+        Inherits NewSqlLoadBuilder(Of Widget)
+    End Class
+
+    ''' <summary>Loads with NewSqlLoadBuilder, merging into the collection given and checking its DataVersion.</summary>
+    Public Shared Function LoadWithNewBuilder(conn As SqlConnection, collection As BusinessEntityCollection(Of Widget)) As List(Of Widget)
+        Dim builder As New WidgetNewSqlLoadBuilder With {.SqlTable = "Widget", .BusinessEntityConstructorFunction = Function() New Widget,
+            .ReloadPersistenceCollection = collection, .BusinessEntityLookupDictionary = collection.ToDictionary(Function(w) CObj(w.ID))}
+        builder.BusinessEntityPrimaryKeyColumn = builder.AddColumn(Of Widget, Integer)(IDDescriptor, Sub(w, value) w.m_ID = value)
+        builder.AddProperty(Of Widget, String)(Sub(w, value) w.Name = value)
+        builder.SetDataVersionColumn(Of Widget)(Sub(w, value) w.m_DataVersion = value)
+        Return builder.Load(conn)
+    End Function
+
     Public Shared Function LoadAll(conn As SqlConnection) As List(Of Widget)
         Return GetWidgetLoadBuilder().Load(conn).OrderBy(Function(w) w.ID).ToList
     End Function
