@@ -88,9 +88,9 @@ Public Module DataHelperModule
         ElseIf TypeOf value Is Integer Then
             Return value.ToString()
         ElseIf TypeOf value Is Decimal Then
-            Return value.ToString()
+            Return Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
         ElseIf TypeOf value Is Single Then
-            Return value.ToString()
+            Return Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
         ElseIf TypeOf value Is Boolean Then
             ' Gives CAST('True' AS BIT) or CAST('False' AS BIT), which SQL Server reads as 1 or 0.
             Return String.Format("CAST('{0}' AS BIT)", value)

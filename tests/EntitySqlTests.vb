@@ -185,4 +185,84 @@ Public Class EntitySqlTests
             Assert.Equal(2, collection.Count)
         End Using
     End Sub
+    <Fact>
+    Public Sub Q4_LinkTableReferencesAreInsertedOnceAndDeleted()
+        m_Sql.Execute("IF OBJECT_ID(N'WidgetLink') IS NOT NULL DROP TABLE WidgetLink; CREATE TABLE WidgetLink (OwnerID uniqueidentifier NOT NULL, PartID uniqueidentifier NOT NULL)")
+        Dim owner = Guid.NewGuid, part = Guid.NewGuid
+        Using conn = Open()
+            Assert.Equal(1, SaveCreatedReference("WidgetLink", "OwnerID", owner, "PartID", part, conn))
+            Assert.True(SaveCreatedReference("WidgetLink", "OwnerID", owner, "PartID", part, conn) < 1)
+            Assert.Equal(1, SaveCreatedReference("WidgetLink", "OwnerID", owner, "PartID", Guid.NewGuid, conn))
+            Assert.Equal(1, SaveDeletedReference("WidgetLink", "OwnerID", owner, "PartID", part, conn))
+            Assert.True(SaveDeletedReference("WidgetLink", "OwnerID", owner, "PartID", part, conn) < 1)
+            Assert.Equal(1, CInt(Scalar(conn, "SELECT COUNT(*) FROM WidgetLink")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Q5_ReaderExtensionsReadNullsByDescriptorAndWriteCsv()
+        m_Sql.Execute("INSERT INTO Widget (ID, Name, Price, Made, Active) VALUES (171, 'Quote ""a"", b', 2.5, NULL, 1), (172, 'Plain', 3, '2026-01-02', 0)")
+        Using conn = Open()
+            Using cmd As New SqlCommand("SELECT ID, Name, Made, Active FROM Widget WHERE ID > 170 ORDER BY ID", conn)
+                Using reader = cmd.ExecuteReader()
+                    Assert.Equal(2, reader.GetOrdinal(Widget.MadeDescriptor))
+                    reader.Read()
+                    Assert.Null(reader.GetNullableDateTime(2))
+                    Assert.Equal(#2000-01-01#, reader.GetDateTime(2, #2000-01-01#))
+                    Assert.True(reader.GetNullableBoolean(3))
+                    Assert.Equal(171, reader.GetNullableInt32(0))
+                    Assert.Equal("fallback", reader.GetNullableString(2, "fallback"))
+                End Using
+                Using reader = cmd.ExecuteReader()
+                    Dim csv = reader.ToCSV(True, ",")
+                    Dim lines = csv.Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
+                    Assert.Equal("ID,Name,Made,Active", lines(0))
+                    Assert.StartsWith("171,""Quote """"a"""", b"",,", lines(1))
+                    Assert.Equal(3, lines.Length)
+                End Using
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Q7_LateLoadHelperLoadsOnceOnItsOwnConnectionOrTheOneGiven()
+        m_Sql.Execute("INSERT INTO Widget (ID, Name, Price, Active) VALUES (181, 'Owner', 1, 1), (182, 'Part', 2, 1)")
+        Dim connectivity = m_Sql.GetConnectivity()
+        Dim loadAll As Func(Of SqlConnection, SqlTransaction, Threading.CancellationToken, IEnumerable(Of Widget)) = Function(c, t, token) Widget.GetWidgetLoadBuilder().Load(c, t)
+        Dim owner As Widget
+        Using conn = Open()
+            owner = Widget.LoadAll(conn).Single(Function(w) w.ID = 181)
+        End Using
+
+        Dim part As Widget = Nothing
+        Assert.True(EnsureObjectIsLateLoaded(Of Widget)(owner, Function(c, t, token) loadAll(c, t, token).Single(Function(w) w.ID = 182), part, Widget.NameDescriptor, connectivity))
+        Assert.Equal("Part", part.Name)
+        Assert.False(EnsureObjectIsLateLoaded(Of Widget)(owner, Function(c, t, token) Nothing, part, Widget.NameDescriptor, connectivity))
+
+        Dim collection As BusinessEntityCollection(Of Widget) = Nothing
+        Assert.True(EnsureCollectionIsLateLoaded(Of Widget, BusinessEntityCollection(Of Widget))(owner, loadAll, collection, Widget.NameDescriptor, connectivity))
+        Assert.Equal(2, collection.Count)
+        Dim persisted As WidgetPersistedList = Nothing
+        Assert.True(EnsurePersistedListIsLateLoaded(Of Widget, WidgetPersistedList)(owner, loadAll, persisted, Widget.NameDescriptor, connectivity))
+        Assert.Equal(2, persisted.Count)
+        Using conn = Open()
+            Dim list As List(Of Widget) = Nothing
+            Assert.True(EnsureListIsLateLoaded(Of Widget, List(Of Widget))(owner, loadAll, list, Widget.NameDescriptor, connectivity, conn))
+            Assert.Equal(2, list.Count)
+        End Using
+
+        Dim unsaved As New Widget(183, "New", 1D)
+        Dim none As List(Of Widget) = Nothing
+        Assert.True(EnsureListIsLateLoaded(Of Widget, List(Of Widget))(unsaved, Function(c, t, token)
+                                                                                        Throw New InvalidOperationException()
+                                                                                    End Function, none, Widget.NameDescriptor, connectivity))
+        Assert.Empty(none)
+    End Sub
+End Class
+
+Public Class WidgetPersistedList
+    Inherits PersistedList(Of Widget, List(Of Widget))
+    Public Sub New()
+        MyBase.New(New List(Of Widget))
+    End Sub
 End Class
