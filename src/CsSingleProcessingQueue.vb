@@ -37,12 +37,12 @@ Public Class CsSingleProcessingQueue(Of T) : Inherits ConcurrentQueue(Of T)
 
   ''' <summary>
   ''' The field is typed Object so the Object overloads of Interlocked.CompareExchange and
-  ''' Thread.VolatileRead can be used on it.
+  ''' Volatile.Read can be used on it. (Thread.VolatileRead of an Object aborts Mono's JIT.)
   ''' </summary>
   Private m_ProcessingThread As Object
   Private ReadOnly Property ProcessingThread As Thread
     Get
-      Return DirectCast(Thread.VolatileRead(m_ProcessingThread), Thread)
+      Return DirectCast(Volatile.Read(m_ProcessingThread), Thread)
     End Get
   End Property
 
