@@ -154,7 +154,7 @@ Public MustInherit Class CsServiceReference(Of TOnSiteObject As BusinessEntityBa
             End If
 
         ElseIf Me.PersistenceState = IPersistenceState.PersistenceStateEnum.Created Then
-            ' A reference still marked New has no saved row, so both the object and the reference
+            ' A reference still Created has no saved row, so both the object and the reference
             ' are inserted.
             Return {SyncActionEnum.InsertObject, SyncActionEnum.InsertReference}
         ElseIf Not Me.Ignorable Then

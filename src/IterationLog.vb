@@ -239,17 +239,18 @@ Partial Public MustInherit Class IterationLog
       Dim logEntriesRows As Integer = 0
       Dim sql As New StringBuilder(256)
       With sql
-         ' Rows are ranked newest first by log ID and the ID at rank @MaxEntries becomes the
-         ' cut-off. When fewer rows exist than @MaxEntries, @ID stays NULL and nothing is deleted.
-         .AppendLine("DECLARE @ID AS Int")
-         .AppendLine("SELECT @ID = <IterationLogID> FROM")
-         .AppendLine("(SELECT ROW_NUMBER() OVER (ORDER BY <IterationLogID> DESC) AS RowNum, <IterationLogID> FROM <IterationLogEvent>) AS sub")
+         ' The logs are ranked newest first by ID and the ID at rank @MaxEntries is the oldest
+         ' one kept; the older logs go. When fewer logs exist than @MaxEntries, @ID stays NULL and
+         ' nothing is deleted.
+         .AppendLine("DECLARE @ID AS BigInt")
+         .AppendLine("SELECT @ID = <Log ID> FROM")
+         .AppendLine("(SELECT ROW_NUMBER() OVER (ORDER BY <Log ID> DESC) AS RowNum, <Log ID> FROM <IterationLog>) AS sub")
          .AppendLine("WHERE RowNum = @MaxEntries")
          .AppendLine("IF @ID IS NOT NULL")
          .AppendLine("BEGIN")
          ' Events are removed before their logs so no event row is left pointing at a deleted log.
-         .AppendLine("   DELETE FROM <IterationLogEvent> WHERE <IterationLogID> <= @ID")
-         .AppendLine("   DELETE FROM <IterationLog> WHERE <Log ID> <= @ID")
+         .AppendLine("   DELETE FROM <IterationLogEvent> WHERE <IterationLogID> < @ID")
+         .AppendLine("   DELETE FROM <IterationLog> WHERE <Log ID> < @ID")
          .AppendLine("END")
          .Replace("<IterationLog>", tableName)
          .Replace("<Log ID>", IDDescriptor.DatabaseColumnName)

@@ -18,8 +18,8 @@ Public Module TestLog
         EnsureInitialised()
         processor.Start()
         Dim waited = Stopwatch.StartNew
-        Do Until (processor.IterationCount >= 1 AndAlso processor.ProcessorState.Status <> CsServiceIterationProcessorState.ThreadStatusEnum.Processing AndAlso
-                  processor.ProcessorState.LastCompleted.HasValue) OrElse Not processor.Thread.IsAlive OrElse waited.Elapsed.TotalSeconds > 30
+        Do Until (processor.IterationCount >= 1 AndAlso {CsServiceIterationProcessorState.ThreadStatusEnum.Idle, CsServiceIterationProcessorState.ThreadStatusEnum.Disabled}.Contains(processor.ProcessorState.Status)) OrElse
+                 Not processor.Thread.IsAlive OrElse waited.Elapsed.TotalSeconds > 30
             Threading.Thread.Sleep(20)
         Loop
         processor.Thread.Abort()
