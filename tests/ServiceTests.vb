@@ -44,14 +44,12 @@ Public Class ServiceTests
         TestLog.EnsureInitialised()
         Dim processed As New Concurrent.ConcurrentBag(Of Integer)
         Dim failed As New Concurrent.ConcurrentBag(Of Integer)
-        Dim done As New ManualResetEventSlim
         Dim queue As New CsSingleProcessingQueue(Of Integer) With {.ProcessAction = Sub(i) If i = 3 Then Throw New InvalidOperationException("three") Else processed.Add(i)}
         AddHandler queue.QueuedItemFailed, Sub(sender, e) failed.Add(e.Item)
-        AddHandler queue.ProcessingComplete, Sub(sender, e) If e.ItemsProcessed > 0 Then done.Set()
         For i = 1 To 4
             queue.Enqueue(i)
         Next
-        Assert.True(done.Wait(10000))
+        Assert.True(SpinWait.SpinUntil(Function() processed.Count + failed.Count = 4, 10000))
         Assert.Equal({1, 2, 4}, processed.OrderBy(Function(i) i))
         Assert.Equal({3}, failed)
     End Sub
@@ -75,7 +73,7 @@ Public Class ServiceTests
         processor.AddItemToProcess("later")
         processor.AddItemToProcess("bad")
         Assert.True(removed.Wait(10000))
-        processor.AbortProcessing(tryProcessRemainingItems:=True)
+        Assert.True(SpinWait.SpinUntil(Function() attempts.GetOrAdd("later", 0) >= 2, 10000))
         Assert.Equal("bad", removedItem)
         Assert.Equal(3, attempts("bad"))
         Assert.Equal(1, attempts("good"))
