@@ -22,6 +22,7 @@ Public Module TestLog
                  Not processor.Thread.IsAlive OrElse waited.Elapsed.TotalSeconds > 30
             Threading.Thread.Sleep(20)
         Loop
+        Threading.Thread.Sleep(300)
         processor.Thread.Abort()
         processor.Thread.Join()
     End Sub
