@@ -31,7 +31,7 @@ Public MustInherit Class PermissionToken
 		' A code with no named enum member leaves GetField returning Nothing, and the next
 		' call throws. A member without PermissionResponse yields Nothing.
 		Dim permissionAttr = GetType(PermissionCodeEnum).GetField(PermissionCode.ToString).GetCustomAttributes(False).OfType(Of PermissionResponse).FirstOrDefault
-		Return If(permissionAttr IsNot Nothing, permissionAttr.RespondToRequest, Nothing)
+		Return If(permissionAttr IsNot Nothing, permissionAttr.RespondToRequest, CType(Nothing, PermissionRequestEnum?))
 	End Function
 
 End Class

@@ -117,6 +117,7 @@ Public Class Person
     End Property
 
     <BusinessEntityPropertyDescriptor()>
+    <PropertyPermissionToken(PermissionCodeEnum.Contacts_EditContacts_OtherSalespersons_ContactProfile_EditContactCategories)>
     Public ReadOnly Property Children As New List(Of Person)
 
     <MethodPermissionToken(PermissionCodeEnum.Jobs_AddJobs)>
