@@ -137,9 +137,9 @@ Public Module IEnumerableExtensions
 
     <Extension()>
     Public Function DistinctUnion(Of TSource, TProperty)(source As IEnumerable(Of TSource), secondSet As IEnumerable(Of TSource), selectorFunction As Func(Of TSource, TProperty)) As IEnumerable(Of TSource)
-        ' Union already drops duplicates by default equality; the Where compares with Equals
-        ' and enumerates source once per second-set item.
-        Return source.Union(secondSet.Where(Function(t) Not source.Any(Function(s) s.Equals(t))))
+        ' Items of the second set whose selected value matches that of a source item are left out;
+        ' Union then drops duplicates by default equality.
+        Return source.Union(secondSet.Where(Function(t) Not source.Any(Function(s) Object.Equals(selectorFunction(s), selectorFunction(t)))))
     End Function
 
     ''' <summary>
