@@ -74,6 +74,11 @@ Public Class EntitySqlTests
             builder.WhereBuilder.Where(Widget.PriceDescriptor, Op.NE, 0D)
             Dim widgets = builder.Load(conn).OrderBy(Function(w) w.ID).ToList
             Assert.Equal({"Axle", "Hub"}, widgets.Select(Function(w) w.Name))
+            Dim main = Widget.GetWidgetLoadBuilder()
+            main.WhereBuilder.Where(Widget.IDDescriptor, Op.E, 121)
+            Dim linked = main.AddLoadBuilder(Widget.GetWidgetLoadBuilder())
+            linked.WhereBuilder.Where(Widget.IDDescriptor, Op.E, 122)
+            Assert.Same(widgets(0), main.Load(conn).Single())
             Assert.Equal(#2026-05-06 07:08:09#, widgets(0).Made.Value)
             Assert.Null(widgets(1).Made)
             Assert.True(widgets(0).Active)

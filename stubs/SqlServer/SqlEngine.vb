@@ -421,7 +421,6 @@ Public Class SqlEngine
         ' Variables go to SQLite as @v0, @v1 ...: T-SQL names may hold characters (#) that SQLite's don't.
         Dim names = rewritten.Where(Function(t) t.Kind = TokenKind.Var).Select(Function(t) t.Text).Distinct(StringComparer.OrdinalIgnoreCase).ToList
         Dim sql = String.Join(" ", rewritten.Select(Function(t) If(t.Kind = TokenKind.Var, "@v" & names.FindIndex(Function(n) n.Equals(t.Text, StringComparison.OrdinalIgnoreCase)), t.Text)))
-        If Environment.GetEnvironmentVariable("STANDIN_TRACE") IsNot Nothing Then IO.File.AppendAllText("/tmp/trace.log", "SQL: " & sql & " -- " & String.Join(", ", variables.Select(Function(v) v.Key & "=" & Convert.ToString(v.Value))) & vbLf)
         Dim result As New StatementResult With {.Command = tokens(0).Text.ToUpperInvariant}
         If result.Command = "WITH" Then result.Command = If(tokens.FirstOrDefault(Function(t) t.Is("INSERT", "UPDATE", "DELETE")), tokens(0)).Text.ToUpperInvariant
         Try
