@@ -10,33 +10,33 @@ Public Class PermissionTests
 
     <Fact>
     Public Sub E3_EntityPermissionChecksFollowTheTokensAndTheGroup()
-        Dim person As New PlainPerson With {.Name = "Sam"}
+        Dim plain As New PlainPerson With {.Name = "Sam"}
         Dim child As New Person
         Person.Group = New TestGroup("Users")
         Try
-            Assert.False(BusinessEntityBase.CanSetProperty(person, "Name"))
-            Assert.False(BusinessEntityBase.CanGetProperty(Function() person.Age))
-            Assert.False(BusinessEntityBase.CanAccessMethod(Sub() person.Promote()))
-            Assert.False(BusinessEntityBase.CanAddItemToList(Sub() person.Children.Add(child)))
-            Assert.True(BusinessEntityBase.CanEditProperty(person, "Name"))
+            Assert.False(BusinessEntityBase.CanSetProperty(plain, "Name"))
+            Assert.False(BusinessEntityBase.CanGetProperty(Function() plain.Age))
+            Assert.False(BusinessEntityBase.CanAccessMethod(Sub() plain.Promote()))
+            Assert.False(BusinessEntityBase.CanAddItemToList(Sub() plain.Children.Add(child)))
+            Assert.True(BusinessEntityBase.CanEditProperty(plain, "Name"))
             Person.Group.AddPermission(EditStatus)
             Person.Group.AddPermission(CsPermission.GetPermissionFromCode(PermissionCodeEnum.Jobs_DatabuildInformation_OrdersViewValues))
             Person.Group.AddPermission(CsPermission.GetPermissionFromCode(PermissionCodeEnum.Jobs_AddJobs))
             Person.Group.AddPermission(CsPermission.GetPermissionFromCode(PermissionCodeEnum.Contacts_EditContacts_OtherSalespersons_ContactProfile_EditContactCategories))
-            Assert.True(BusinessEntityBase.CanSetProperty(person, "Name"))
-            Assert.True(BusinessEntityBase.CanGetProperty(Function() person.Age))
-            Assert.True(BusinessEntityBase.CanAccessMethod(Sub() person.Promote()))
-            Assert.True(BusinessEntityBase.CanAddItemToList(Sub() person.Children.Add(child)))
-            Assert.True(BusinessEntityBase.CanRemoveItemFromList(person, child, Person.ChildrenDescriptor))
-            Assert.False(BusinessEntityBase.CanAddItemToList(person, Nothing, Person.ChildrenDescriptor))
-            Assert.True(BusinessEntityBase.CanAddReference(person))
+            Assert.True(BusinessEntityBase.CanSetProperty(plain, "Name"))
+            Assert.True(BusinessEntityBase.CanGetProperty(Function() plain.Age))
+            Assert.True(BusinessEntityBase.CanAccessMethod(Sub() plain.Promote()))
+            Assert.True(BusinessEntityBase.CanAddItemToList(Sub() plain.Children.Add(child)))
+            Assert.True(BusinessEntityBase.CanRemoveItemFromList(plain, child, Person.ChildrenDescriptor))
+            Assert.False(BusinessEntityBase.CanAddItemToList(plain, Nothing, Person.ChildrenDescriptor))
+            Assert.True(BusinessEntityBase.CanAddReference(plain))
             Assert.True(BusinessEntityBase.CanAddReference(New Person))
             Person.Group.RemovePermission(EditStatus)
-            Assert.False(BusinessEntityBase.CanSetProperty(person, "Name"))
+            Assert.False(BusinessEntityBase.CanSetProperty(plain, "Name"))
         Finally
             Person.Group = Nothing
         End Try
-        Assert.True(BusinessEntityBase.CanSetProperty(person, "Name"))
+        Assert.True(BusinessEntityBase.CanSetProperty(plain, "Name"))
         Assert.False(BusinessEntityBase.CanSetProperty(Nothing, "Name"))
     End Sub
 
