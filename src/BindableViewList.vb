@@ -165,11 +165,13 @@ Public Class BindableViewList(Of TType, TList As IList(Of TType)) : Inherits CsB
             ' Fails before either list is changed.
             If IsReadOnly Then ThrowReadOnlyException()
             Dim passesFilter As Boolean = ItemFilterFunction.Invoke(item)
+            ' The view's index maps to the source position of the view item there, or the source's end.
+            Dim sourceIndex As Integer = If(index < Me.Count, SourceCollection.IndexOf(Me(index)), SourceCollection.Count)
             If passesFilter Then MyBase.InsertItem(index, item)
             ' The item goes into the source even when the filter hides it;
             ' AddedItemNotDisplayed then reports it.
-            SourceCollection.Insert(index, item)
-            OnSourceListItemInserted(index, item)
+            SourceCollection.Insert(sourceIndex, item)
+            OnSourceListItemInserted(sourceIndex, item)
             If Not passesFilter Then OnAddedItemNotDisplayed(item)
         Else
             MyBase.InsertItem(index, item)
@@ -179,11 +181,10 @@ Public Class BindableViewList(Of TType, TList As IList(Of TType)) : Inherits CsB
     Protected Overrides Sub RemoveItem(ByVal index As Integer)
         ' Read before removal, since the index refers to this view, not the source.
         Dim removedItem As TType = MyBase.Item(index)
+        If IsReadOnly AndAlso Not SourceListUpdateSuppressor.IsSuppressed() Then ThrowReadOnlyException()
         MyBase.RemoveItem(index)
 
         If Not SourceListUpdateSuppressor.IsSuppressed() Then
-            If IsReadOnly Then ThrowReadOnlyException()
-
             ' Raised only when the source held the item.
             If SourceCollection.Remove(removedItem) Then
                 OnSourceListItemRemoved(removedItem)

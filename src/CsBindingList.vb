@@ -175,11 +175,11 @@ Public Class CsBindingList(Of T)
 
         Try
 
-            RemoveSortCore()
             ' Each AddMultiSort re-sorts the list; SortComplete and ListChanged stay muted so
             ' listeners get one notification at the end, not one per level.
             m_RaiseOnSortCompleteEvent = False
             Me.RaiseListChangedEvents = False
+            RemoveSortCore()
 
             ' AddMultiSort inserts at index 0, so walking the ordering in reverse rebuilds it
             ' unchanged. For [A,B,C]: C gives [C], B gives [B,C], A gives [A,B,C].

@@ -50,7 +50,8 @@ Public Class CsvExporter(Of TType)
     'Write to file
     Using exportFile As FileStream = File.Create(exportLocation)
       ' File.Create replaces any existing file at exportLocation.
-      Dim returnBytes As Byte() = New UTF8Encoding(True).GetBytes(exportBuilder.ToString())
+      Dim encoding As New UTF8Encoding(True)
+      Dim returnBytes As Byte() = encoding.GetPreamble().Concat(encoding.GetBytes(exportBuilder.ToString())).ToArray()
       exportFile.Write(returnBytes, 0, returnBytes.Length)
     End Using
 

@@ -292,6 +292,7 @@ Public Module DataGridViewRowsExporter
                 recordset.Fields(CObj(i)).Value = row.Item(i)
             Next
         Next
+        If Not recordset.BOF Then recordset.MoveFirst()
         Return recordset
     End Function
 

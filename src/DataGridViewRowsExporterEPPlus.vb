@@ -236,7 +236,7 @@ Public Module DataGridViewRowsExporterEPPlus
         For Each col In dataGridViewColumns.Select(Function(c, i) New With {.Column = c, .index = i})
             'figure out the width of the column based on DPI adjustments.
             Dim adjustedWidth = (col.Column.Width * 72) / dpiXScale
-            worksheet.Column(col.index + 1).Width = adjustedWidth * 0.2
+            worksheet.Column(startingColumnIndex + col.index).Width = adjustedWidth * 0.2
         Next
 
         'Format the header row

@@ -96,7 +96,7 @@ Public Module DataHelperModule
             Return String.Format("CAST('{0}' AS BIT)", value)
         ElseIf TypeOf value Is Date Then
             'Dates need to be in the format YYYY-MM-DDThh:mm:ss.nnn
-            Return String.Format("CAST('{0:yyyy'-'MM'-'dd'T'HH':'mm':'ss'.'fff}' AS DateTime)", value)
+            Return String.Format(Globalization.CultureInfo.InvariantCulture, "CAST('{0:yyyy'-'MM'-'dd'T'HH':'mm':'ss'.'fff}' AS DateTime)", value)
         Else
             Throw New ArgumentException("Cannot convert " + value.GetType().Name + " to safe SQL")
         End If

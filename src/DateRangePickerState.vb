@@ -461,7 +461,7 @@ Public Class DateRangePickerState
 						Return Nothing
 
 					Case DateTypeEnum.BeforeToday
-						Return Today.AddDays(-1)
+						Return Today.AddDays(-1).EndOfDay
 
 					Case DateTypeEnum.LastPeriod
 						Return AddPeriodToDate(PeriodType, False, PeriodDuration)

@@ -139,13 +139,13 @@ Public Class DynamicEntity(Of TEntity1)
 	End Property
 
 	Public Overloads Overrides Function HasWarning(propertyName As String) As Boolean
-		Dim entity = TryCast(Entity1, IDataErrorInfo)
+		Dim entity = TryCast(Entity1, IDataWarningInfo)
 		If entity IsNot Nothing _
-				AndAlso Not String.IsNullOrEmpty(entity(propertyName)) Then
+				AndAlso Not String.IsNullOrEmpty(entity.GetWarning(propertyName)) Then
 			Return True
 		End If
 
-		Return MyBase.HasError(propertyName)
+		Return MyBase.HasWarning(propertyName)
 	End Function
 
 	Public Overloads Overrides Function GetWarning() As String
@@ -283,13 +283,13 @@ Public Class DynamicEntity(Of TEntity1, TEntity2)
 	End Property
 
 	Public Overloads Overrides Function HasWarning(propertyName As String) As Boolean
-		Dim entity = TryCast(Entity2, IDataErrorInfo)
+		Dim entity = TryCast(Entity2, IDataWarningInfo)
 		If entity IsNot Nothing _
-				AndAlso Not String.IsNullOrEmpty(entity(propertyName)) Then
+				AndAlso Not String.IsNullOrEmpty(entity.GetWarning(propertyName)) Then
 			Return True
 		End If
 
-		Return MyBase.HasError(propertyName)
+		Return MyBase.HasWarning(propertyName)
 	End Function
 
 	Public Overloads Overrides Function GetWarning() As String
@@ -420,13 +420,13 @@ Public Class DynamicEntity(Of TEntity1, TEntity2, TEntity3)
 	End Property
 
 	Public Overloads Overrides Function HasWarning(propertyName As String) As Boolean
-		Dim entity = TryCast(Entity3, IDataErrorInfo)
+		Dim entity = TryCast(Entity3, IDataWarningInfo)
 		If entity IsNot Nothing _
-				AndAlso Not String.IsNullOrEmpty(entity(propertyName)) Then
+				AndAlso Not String.IsNullOrEmpty(entity.GetWarning(propertyName)) Then
 			Return True
 		End If
 
-		Return MyBase.HasError(propertyName)
+		Return MyBase.HasWarning(propertyName)
 	End Function
 
 	Public Overloads Overrides Function GetWarning() As String

@@ -187,6 +187,7 @@ Public MustInherit Class PersistedList(Of TBusinessEntity As BusinessEntityBase)
 
   Private Function IList_Add(value As Object) As Integer Implements System.Collections.IList.Add
     Me.Add(CType(value, TBusinessEntity))
+    Return Me.Count - 1
   End Function
 
 #End Region

@@ -229,11 +229,12 @@ Public Class SqlQueryBuilder
         Me.m_Parameters.AddRange(parameters)
     End Sub
     Public Sub AppendQueries(stringBuilder As StringBuilder, Optional querySeparatorCharacter As Char = ";"c, Optional terminateQueriesWithSeparatorCharacter As Boolean = True)
-        For Each query In Me.m_Queries
+        For queryIndex = 0 To Me.m_Queries.Count - 1
+            Dim query = Me.m_Queries(queryIndex)
             ' With the defaults, queries A and B give "A;" and "B;" on separate lines. With
             ' terminateQueriesWithSeparatorCharacter False the last one has no separator but
             ' still ends with a line break.
-            stringBuilder.Append(query).AppendLine(If(Not terminateQueriesWithSeparatorCharacter And query Is Me.m_Queries.Last, String.Empty, CStr(querySeparatorCharacter)))
+            stringBuilder.Append(query).AppendLine(If(Not terminateQueriesWithSeparatorCharacter And queryIndex = Me.m_Queries.Count - 1, String.Empty, CStr(querySeparatorCharacter)))
         Next
     End Sub
     ''' <summary>

@@ -92,6 +92,7 @@ Public Class SequencedList(Of TSequencedItem As ISequencedItem)
         ' ahead of that item. For example, inserting at index 1 into A=1, B=2 gives the new item
         ' Sequence 2, and renumbering yields A=1, new=2, B=3.
         Me.m_StoredItems.Insert(0, item)
+        Me.m_IndexDictionary = Nothing
         If item.ShouldResequenceAfterInsert() Then Me.Resequence()
     End Sub
 
@@ -159,7 +160,7 @@ Public Class SequencedList(Of TSequencedItem As ISequencedItem)
     End Function
 
     Private Function GetItemBySequence(sequence As Integer) As TSequencedItem
-        ' The lookup is keyed by Sequence and is rebuilt lazily after Resequence discards it.
+        ' The lookup is keyed by Sequence and is rebuilt lazily after Insert or Resequence discards it.
         ' ToDictionary throws if two stored items share a Sequence.
         If Me.m_IndexDictionary Is Nothing Then Me.m_IndexDictionary = Me.m_StoredItems.ToDictionary(Function(x) x.Sequence)
         Dim result = CType(Nothing, TSequencedItem)

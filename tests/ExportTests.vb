@@ -31,6 +31,7 @@ Public Class ExportTests
         Dim file = TempFile(".csv")
         Try
             NewExporter().GenerateCsvFile(people, file)
+            Assert.Equal(New Byte() {&HEF, &HBB, &HBF}, IO.File.ReadAllBytes(file).Take(3).ToArray())
             Assert.StartsWith("Name,Age,ContactEmail", IO.File.ReadAllText(file).TrimStart(ChrW(&HFEFF)))
             Dim loaded = NewImporter().ReadCsvFile(file)
             Assert.Equal(people.Select(Function(p) (p.Name, p.Age, p.Email)), loaded.Select(Function(p) (p.Name, p.Age, p.Email)))
@@ -85,6 +86,19 @@ Public Class ExportTests
             End Using
         Finally
             Dim info As New FileInfo(file)
+            info.IsReadOnly = False
+            info.Delete()
+        End Try
+        Dim shifted = ExportRowsToExcelEPPlus(columns, content, startingColumnIndex:=3, showAfterGeneration:=False)
+        Try
+            Using package As New ExcelPackage(New FileInfo(shifted))
+                Dim sheet = package.Workbook.Worksheets.Single()
+                Assert.Equal("Age", sheet.Cells(1, 4).Text)
+                Assert.Equal(sheet.DefaultColWidth, sheet.Column(2).Width)
+                Assert.NotEqual(sheet.DefaultColWidth, sheet.Column(4).Width)
+            End Using
+        Finally
+            Dim info As New FileInfo(shifted)
             info.IsReadOnly = False
             info.Delete()
         End Try

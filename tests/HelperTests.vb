@@ -24,6 +24,8 @@ Public Class DataHelperTests
         Try
             Assert.Equal("1.5", 1.5D.GetSqlValueAsString())
             Assert.Equal("2.25", 2.25F.GetSqlValueAsString())
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("th-TH")
+            Assert.Equal("CAST('2026-01-02T00:00:00.000' AS DateTime)", #2026-01-02#.GetSqlValueAsString())
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = culture
         End Try
@@ -185,6 +187,12 @@ Public Class MoreHelperTests
         queries.AppendQueries(text)
         Assert.EndsWith("SELECT @Two;" & Environment.NewLine, text.ToString)
         Assert.Equal(2, queries.GetQueryParameters().Single().Value)
+        Dim twice As New SqlQueryBuilder
+        twice.AddQuery("SELECT 1")
+        twice.AddQuery("SELECT 1")
+        text.Clear()
+        twice.AppendQueries(text, ";"c, False)
+        Assert.StartsWith("SELECT 1;", text.ToString)
     End Sub
 
 End Class

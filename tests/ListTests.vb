@@ -7,9 +7,10 @@ Public Class [Step]
 
     Public Property Title As String
     Public Property Sequence As Integer Implements ISequencedItem.Sequence
+    Public Property KeepsSequence As Boolean
 
     Public Function ShouldResequenceAfterInsert() As Boolean Implements ISequencedItem.ShouldResequenceAfterInsert
-        Return True
+        Return Not KeepsSequence
     End Function
 End Class
 
@@ -54,6 +55,10 @@ Public Class ListTests
         list.ApplySort("Name", ListSortDirection.Descending)
         Assert.True(list.IsSorted)
         Assert.Equal({"b", "a"}, list.Select(Function(r) r.Name))
+        Dim sortsCompleted = 0
+        AddHandler list.SortComplete, Sub(s, e) sortsCompleted += 1
+        list.ReSort()
+        Assert.Equal(1, sortsCompleted)
     End Sub
 
     <Fact>
@@ -73,7 +78,7 @@ Public Class ListTests
         Assert.Equal({small}, hidden)
         Dim large As New Row With {.Name = "e", .Size = 2}
         view.Add(large)
-        Assert.Contains(large, source)
+        Assert.Same(large, source.Last)
         Assert.Contains(large, view)
         view.Remove(view.First)
         Assert.Equal(4, source.Count)
@@ -81,6 +86,9 @@ Public Class ListTests
         Assert.Single(removedFromSource)
         view.ItemFilterFunction = Nothing
         Assert.Equal(source.Count, view.Count)
+        Dim readOnlyView As New BindableViewList(Of Row, List(Of Row))(source, True)
+        Assert.Throws(Of ReadOnlyException)(Sub() readOnlyView.RemoveAt(0))
+        Assert.Equal(source.Count, readOnlyView.Count)
     End Sub
 
     <Fact>
@@ -135,6 +143,13 @@ Public Class ListTests
         Dim simple = PersistedList(Of [Step]).CreateSimple()
         simple.Add(New [Step])
         Assert.Equal(1, simple.Count)
+        Assert.Equal(1, CType(simple, IList).Add(New [Step]))
+
+        Dim plain As New SequencedList(Of [Step]) From {New [Step], New [Step], New [Step]}
+        Dim kept As New [Step] With {.Sequence = 4, .KeepsSequence = True}
+        Assert.Null(plain(3))
+        plain.Add(kept)
+        Assert.Same(kept, plain(3))
     End Sub
 
 End Class

@@ -59,7 +59,6 @@ Public Class OfficeTests
         Dim rs = CreateRecordSetFromDataTable(Of DataRow)(table, columns, Nothing, "Name", ExportSortOrder.Descending)
         Assert.Equal(2, rs.RecordCount)
         Assert.Equal(ADODB.DataTypeEnum.adInteger, rs.Fields("Amount").Type)
-        rs.MoveFirst()
         Assert.Equal("b", rs.Fields(0).Value)
         Assert.Equal(2, rs.Fields("Amount").Value)
     End Sub

@@ -26,6 +26,8 @@ Public Class PickerFilterTests
         entity.Validate()
         Assert.True(entity.HasErrors)
         Assert.Contains("Name", entity.Error)
+        Assert.True(entity.HasWarning("Nickname"))
+        Assert.False(entity.HasWarning("Name"))
 
         Dim list = {entity}.ToDynamicEntityBindingList()
         Dim itemProperties = list.GetItemProperties(Nothing)
@@ -87,6 +89,7 @@ Public Class PickerFilterTests
         Assert.Null(onOrAfter.EndDate)
         Assert.Equal("On or After Today", onOrAfter.FriendlyDescription)
         Assert.Equal(Date.Today.AddDays(1), New DateRangePickerState With {.Active = True, .DateType = DateRangePickerState.DateTypeEnum.AfterToday}.StartDate.Value)
+        Assert.True(New DateRangePickerState With {.Active = True, .DateType = DateRangePickerState.DateTypeEnum.BeforeToday}.IsValidDate(Date.Today.AddHours(-6)))
 
         Dim between As New DateRangePickerState With {.Active = True, .DateType = DateRangePickerState.DateTypeEnum.BetweenDateAndDate, .Date1 = #2026-02-03 10:00#, .Date2 = #2026-02-05 09:00#}
         Assert.Equal(#2026-02-03#, between.StartDate.Value)
