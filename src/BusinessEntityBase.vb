@@ -1861,7 +1861,7 @@ Public MustInherit Class BusinessEntityBase
 #Region "Permission Token functions"
     Private Shared s_PermissionTokenDictionary As New ConcurrentDictionary(Of String, List(Of PermissionToken))
     Private Shared Function GetPropertyPermissionTokens(propertyInfo As PropertyInfo) As List(Of PermissionToken)
-        Dim entityType As String = propertyInfo.DeclaringType.Name
+        Dim entityType As String = propertyInfo.DeclaringType.FullName
         Dim propertyName As String = propertyInfo.Name
         Dim combinationKey As String = entityType & "." & propertyName
         Dim permissionTokens As List(Of PermissionToken) = Nothing
@@ -1875,7 +1875,7 @@ Public MustInherit Class BusinessEntityBase
         Return permissionTokens
     End Function
     Private Shared Function GetPropertyPermissionTokens(propertyName As String, type As Type) As List(Of PermissionToken)
-        Dim entityType As String = type.Name
+        Dim entityType As String = type.FullName
         Dim combinationKey As String = entityType & "." & propertyName
         Dim permissionTokens As List(Of PermissionToken) = Nothing
         If Not s_PermissionTokenDictionary.TryGetValue(combinationKey, permissionTokens) Then
@@ -1888,7 +1888,7 @@ Public MustInherit Class BusinessEntityBase
         Return permissionTokens
     End Function
     Private Shared Function GetMethodPermissionTokens(methodInfo As MethodInfo) As List(Of MethodPermissionToken)
-        Dim entityType As String = methodInfo.DeclaringType.Name
+        Dim entityType As String = methodInfo.DeclaringType.FullName
         Dim methodName As String = methodInfo.Name
         Dim combinationKey As String = entityType & "." & methodName
         Dim permissionTokens As List(Of PermissionToken) = Nothing
@@ -1901,7 +1901,7 @@ Public MustInherit Class BusinessEntityBase
         Return permissionTokens.OfType(Of MethodPermissionToken).ToList
     End Function
     Private Shared Function GetClassPermissionTokens(classType As Type) As List(Of ClassPermissionToken)
-        Dim combinationKey As String = classType.Name
+        Dim combinationKey As String = classType.FullName
         Dim permissionTokens As List(Of PermissionToken) = Nothing
         If Not s_PermissionTokenDictionary.TryGetValue(combinationKey, permissionTokens) Then
             permissionTokens = classType.GetCustomAttributes(True).OfType(Of PermissionToken).ToList

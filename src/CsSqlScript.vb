@@ -144,9 +144,9 @@ Partial Public MustInherit Class CsSqlScript
       selectCommand.Connection = CsSqlScript.CurrentlyRunningSqlScript.DatabaseSqlTransaction.Connection
       selectCommand.Transaction = CsSqlScript.CurrentlyRunningSqlScript.DatabaseSqlTransaction
       Dim value = selectCommand.ExecuteScalar
-      ' SQL NULL comes back as Nothing, the default of T. DirectCast needs the exact runtime type,
+      ' SQL NULL or no row gives Nothing, the default of T. DirectCast needs the exact runtime type,
       ' so T must match the column's .NET type, e.g. Integer for an int column, not Long.
-      If value IsNot DBNull.Value Then
+      If value IsNot Nothing AndAlso value IsNot DBNull.Value Then
         Return DirectCast(value, T)
       Else
         Return Nothing

@@ -70,7 +70,7 @@ Partial Public MustInherit Class CsSqlScriptV2
             cmd.Connection = DatabaseSqlTransaction.Connection
             cmd.Transaction = DatabaseSqlTransaction
             Dim result As Object = cmd.ExecuteScalar
-            Return If(result IsNot DBNull.Value, DirectCast(result, T), Nothing)
+            Return If(result IsNot Nothing AndAlso result IsNot DBNull.Value, DirectCast(result, T), Nothing)
         End Using
     End Function
 

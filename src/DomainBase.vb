@@ -51,7 +51,7 @@ Public MustInherit Class DomainBase(Of TCode As CodeBase)
                 ' With no explicit number, the value comes from the data key and is cached. If
                 ' neither exists, the getter throws, which also makes save, key creation and
                 ' code loading throw.
-                m_DomainNumber = If(IsDataKeyInitialised(), GetDataKey(Of Integer).Element1.Value, Nothing)
+                m_DomainNumber = If(IsDataKeyInitialised(), GetDataKey(Of Integer).Element1.Value, CType(Nothing, Integer?))
                 If Not m_DomainNumber.HasValue Then
                     Throw New NullReferenceException("Domain Number uninitialized.")
                 End If
@@ -160,7 +160,7 @@ Public MustInherit Class DomainBase(Of TCode As CodeBase)
     End Sub
 
     Public Function EnsureCodesAreLateLoaded(Optional ByVal sqlconn As SqlConnection = Nothing, Optional ByVal sqlTrans As SqlTransaction = Nothing) As Boolean
-        LateLoadHelper.EnsureListIsLateLoaded(Me,
+        Return LateLoadHelper.EnsureListIsLateLoaded(Me,
             Function(sqlCon As SqlConnection, sqlTran As SqlTransaction, token As CancellationToken) GetCodeLoadMethod().Invoke(GetCodeLoadOptions(), sqlCon, sqlTran),
             m_Codes, CodesDescriptor, GetConnectivity, sqlconn, sqlTrans)
     End Function

@@ -91,24 +91,18 @@ Public Class SuppressorGenerator
         End Get
         Set(value As Boolean)
             If value = True Then
-                ' CompareExchange lets only one thread see the 0 to 1 step, so
+                ' Only the thread whose Increment gives 1 sees the 0 to 1 step, so
                 ' whenSuppressedAction runs once per suppressed period.
-                If Interlocked.CompareExchange(m_SuppressedCount, 1, 0) = 0 Then
+                If Interlocked.Increment(m_SuppressedCount) = 1 Then
                     If m_WhenSuppressedAction IsNot Nothing Then
                         m_WhenSuppressedAction()
                     End If
-                Else
-                    Interlocked.Increment(m_SuppressedCount)
                 End If
             Else
-                If Interlocked.CompareExchange(m_SuppressedCount, 0, 1) = 1 Then
+                ' Each suppressor releases one count only, so only the last release sees 0.
+                If Interlocked.Decrement(m_SuppressedCount) = 0 Then
                     If m_WhenUnsuppressedAction IsNot Nothing Then
                         m_WhenUnsuppressedAction()
-                    End If
-                Else
-                    ' Stops a release at zero from driving the count negative.
-                    If Not Equals(m_SuppressedCount, 0) Then
-                        Interlocked.Decrement(m_SuppressedCount)
                     End If
                 End If
             End If

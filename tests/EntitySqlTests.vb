@@ -124,6 +124,7 @@ Public Class EntitySqlTests
         TestDomain.Connectivity = m_Sql.GetConnectivity()
         Using conn = Open()
             Dim colours = TestDomain.LoadAll(conn).Single(Function(d) d.DomainNumber = 7)
+            Assert.True(colours.EnsureCodesAreLateLoaded(conn))
             Assert.Equal("Green", colours.GetCode(2).Name)
             Assert.Equal({1, 2}, colours.Codes.Select(Function(c) c.CodeNumber).OrderBy(Function(n) n))
             Assert.Null(colours.GetCode(3))
@@ -142,6 +143,7 @@ Public Class EntitySqlTests
             Assert.Equal("Colors", CStr(Scalar(conn, "SELECT Name FROM TestDomain WHERE DomainNumber = 7")))
             Assert.Equal("Olive", CStr(Scalar(conn, "SELECT Name FROM TestCode WHERE DomainNumber = 7 AND CodeNumber = 2")))
         End Using
+        Assert.Throws(Of NullReferenceException)(Function() New TestDomain().DomainNumber)
     End Sub
     <Fact>
     Public Sub E12_NestedSqlLoadBuilderLoadsOnItsOwnConnectionAndReloadsIntoAList()

@@ -241,6 +241,17 @@ Public Class EntityTests
             Assert.False(generator.IsSuppressed())
         End Using
         Assert.Equal({"on", "off"}, log)
+
+        Dim ons = 0, offs = 0
+        Dim busy As New SuppressorGenerator(Sub() Threading.Interlocked.Increment(ons), Sub() Threading.Interlocked.Increment(offs))
+        Dim threads = Enumerable.Range(0, 8).Select(Function(t) New Threading.Thread(Sub()
+                                                                                          For i = 1 To 20000
+                                                                                              busy.GetSuppressor().Dispose()
+                                                                                          Next
+                                                                                      End Sub)).ToList
+        threads.ForEach(Sub(t) t.Start())
+        threads.ForEach(Sub(t) t.Join())
+        Assert.Equal(ons, offs)
     End Sub
 
 End Class

@@ -8,12 +8,28 @@ Public Class PermissionTests
         Inherits Person
     End Class
 
+    ''' <summary>Two entity classes that share a simple name; only the guarded one has a token.</summary>
+    Private Class Gizmo
+        Inherits Person
+        Public Property Label As String
+    End Class
+
+    Private Class Guarded
+        Public Class Gizmo
+            Inherits Person
+            <PropertyPermissionToken(PermissionCodeEnum.Jobs_EditJobs_EditJobDetails_EditStatus)>
+            Public Property Label As String
+        End Class
+    End Class
+
     <Fact>
     Public Sub E3_EntityPermissionChecksFollowTheTokensAndTheGroup()
         Dim plain As New PlainPerson With {.Name = "Sam"}
         Dim child As New Person
         Person.Group = New TestGroup("Users")
         Try
+            Assert.True(BusinessEntityBase.CanSetProperty(New Gizmo, "Label"))
+            Assert.False(BusinessEntityBase.CanSetProperty(New Guarded.Gizmo, "Label"))
             Assert.False(BusinessEntityBase.CanSetProperty(plain, "Name"))
             Assert.False(BusinessEntityBase.CanGetProperty(Function() plain.Age))
             Assert.False(BusinessEntityBase.CanAccessMethod(Sub() plain.Promote()))

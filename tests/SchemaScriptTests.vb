@@ -69,6 +69,14 @@ Public Class SchemaScriptTests
         m_Sql.Execute("UPDATE SchemaInfo SET Semaphore = '" & Guid.NewGuid.ToString & "'")
         Assert.Equal(CsSqlScriptBase.SQLScriptExecutionEnum.UpgradeInProgress, Run(New TestScript(2), printed))
         Assert.Contains("Upgrade is already in progress.", printed)
+
+        m_Sql.Execute("DELETE FROM SchemaInfo")
+        Assert.Equal(CsSqlScriptBase.SQLScriptExecutionEnum.VersionMismatch, Run(New TestScript(5), printed))
+        Assert.Contains("Script cannot be executed on current Database version. Current Database version is 0.", printed)
+        Using conn As New SqlConnection(m_Sql.ConnectionString)
+            conn.Open()
+            Assert.Equal(CsSqlScriptBase.SQLScriptExecutionEnum.CompletedSuccessfully, New TestScriptV2().ExecuteScript(conn))
+        End Using
     End Sub
 
     <Fact>

@@ -120,18 +120,21 @@ Public Class TestScriptV2
     Protected Overrides Sub ExecuteSQLScriptStub()
     End Sub
 
+    Private m_Semaphore As Guid?
+
     Protected Overrides Sub SetDatabaseSemaphore(semaphoreID As Guid?)
+        m_Semaphore = semaphoreID
     End Sub
 
     Protected Overrides Function GetDatabaseSemaphore() As Guid?
-        Return Nothing
+        Return m_Semaphore
     End Function
 
     Protected Overrides Sub SetDatabaseVersion()
     End Sub
 
     Protected Overrides Function GetDatabaseVersion() As Integer
-        Return 0
+        Return [Select](Of Integer)("Version", "FROM SchemaInfo")
     End Function
 
     Public Function DefinitionTexts() As String()
