@@ -336,7 +336,9 @@ Private Sub RunTheThread()
     ' Stopped unless a subclass opts out.
     If ProcessorState IsNot Nothing AndAlso Not ShouldSkipRecordingProcessorStateAsStopped() Then
       ProcessorState.Status = CsServiceIterationProcessorState.ThreadStatusEnum.Stopped
-      If GetSqlConnectionFunction IsNot Nothing Then
+      If ProcessorState.PreventPersistence Then
+        ' As in UpdateProcessorState, a state that prevents persistence is updated in memory only.
+      ElseIf GetSqlConnectionFunction IsNot Nothing Then
         SaveProcessorState(ProcessorState)
       Else
         LogFile.EnterWarning(moduleLocation, GET_SQL_CONNECTION_IS_NOT_ASSIGNED)

@@ -142,7 +142,7 @@ Public Class CsServiceIterationProcessorState
     End Property
 
     Private m_LastStarted As Nullable(Of DateTime)
-    <BusinessEntityPropertyDescriptor(SqlDbType.DateTime, DatabaseColumnName:="LastStartedUTC")>
+    <BusinessEntityPropertyDescriptor(SqlDbType.DateTime, DatabaseColumnName:="LastStartedUTC", IsNullable:=True)>
     Public Property LastStarted As Nullable(Of DateTime)
         Get
             Return m_LastStarted
@@ -157,7 +157,7 @@ Public Class CsServiceIterationProcessorState
     End Property
 
     Private m_LastCompleted As Nullable(Of DateTime)
-    <BusinessEntityPropertyDescriptor(SqlDbType.DateTime, DatabaseColumnName:="LastCompletedUTC")>
+    <BusinessEntityPropertyDescriptor(SqlDbType.DateTime, DatabaseColumnName:="LastCompletedUTC", IsNullable:=True)>
     Public Property LastCompleted As Nullable(Of DateTime)
         Get
             Return m_LastCompleted
@@ -453,7 +453,7 @@ Public Class CsServiceIterationProcessorState
         builder.AddColumn(Of Nullable(Of Date))(CsServiceIterationProcessorState.LastStartedDescriptor, Sub(ts As CsServiceIterationProcessorState, valueFromDatabase As Nullable(Of Date)) If valueFromDatabase.HasValue Then ts.m_LastStarted = valueFromDatabase.Value.ToLocalTime)
         ' Same UTC-to-local conversion as LastStarted; a NULL column keeps the previous value.
         builder.AddColumn(Of Nullable(Of Date))(CsServiceIterationProcessorState.LastCompletedDescriptor, Sub(ts As CsServiceIterationProcessorState, valueFromDatabase As Nullable(Of Date)) If valueFromDatabase.HasValue Then ts.m_LastCompleted = valueFromDatabase.Value.ToLocalTime)
-        builder.AddColumn(Of Integer)(CsServiceIterationProcessorState.LastDurationDescriptor, Sub(ts As CsServiceIterationProcessorState, valueFromDatabase As Integer) ts.m_LastDuration = valueFromDatabase)
+        builder.AddColumn(Of Nullable(Of Integer))(CsServiceIterationProcessorState.LastDurationDescriptor, Sub(ts As CsServiceIterationProcessorState, valueFromDatabase As Nullable(Of Integer)) ts.m_LastDuration = valueFromDatabase)
         builder.AddColumn(Of Integer)(CsServiceIterationProcessorState.StartDelayDescriptor, Sub(ts As CsServiceIterationProcessorState, valueFromDatabase As Integer) ts.m_StartDelay = valueFromDatabase)
         builder.AddColumn(Of Integer)(CsServiceIterationProcessorState.LogFileThreadStateDescriptor, Sub(ts As CsServiceIterationProcessorState, valueFromDatabase As Integer) ts.LogFileThreadState = CType(valueFromDatabase, LogFileTheadStatEnum))
 

@@ -301,8 +301,8 @@ Public Class LogFile
                 If dateStamp < Date.Now.Date.AddMonths(-1) Then
                     foundFile.Delete()
                 End If
-            Catch ex As FormatException
-                ' This file can be deleted, it has no DateStamp in it's name.
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is ArgumentOutOfRangeException
+                ' This file can be deleted, it has no DateStamp in it's name (or one too short).
                 foundFile.Delete()
             End Try
         Next

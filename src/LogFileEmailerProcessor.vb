@@ -170,7 +170,12 @@ Public Class LogFileEmailerProcessor
         End If
 
         Try
-            EmailSupportMailBox.Send(Nothing, If(String.IsNullOrWhiteSpace(GatewayName), "UNSPECIFIED GATEWAY", GatewayName) & " Service", _MailSubject, _MailBody.ToString(), _Attachment)
+            Try
+                EmailSupportMailBox.Send(Nothing, If(String.IsNullOrWhiteSpace(GatewayName), "UNSPECIFIED GATEWAY", GatewayName) & " Service", _MailSubject, _MailBody.ToString(), _Attachment)
+            Finally
+                ' The attachment holds the live log file open until it is disposed.
+                _Attachment?.Dispose()
+            End Try
             LogFile.EnterTrace(_Caller, "Email sent to FenvoRix Support.")
             ' The request is cleared only after a successful send. If Send throws, the catch
             ' only logs the error and the request stays as it was.

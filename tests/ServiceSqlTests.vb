@@ -121,6 +121,10 @@ Public Class ServiceSqlTests
         TestLog.RunOneIteration(inMemory)
         Assert.Equal(1, inMemory.Iterations)
         Assert.True(inMemory.ProcessorState.LastStarted.HasValue)
+        Dim kept = AddProcessorState("Kept")
+        kept.PreventPersistence = True
+        TestLog.RunOneIteration(New CountingProcessor With {.ProcessorState = kept})
+        Assert.True(IsDBNull(Scalar("SELECT LastStartedUTC FROM ProcessorState WHERE Name = 'Kept'")))
 
         Dim disabled As New CountingProcessor With {.ProcessorState = AddProcessorState("Disabled", enabled:=0)}
         TestLog.RunOneIteration(disabled)
@@ -132,6 +136,7 @@ Public Class ServiceSqlTests
     Public Sub S3_ProcessorStateLoadsSavesAndReloads()
         Dim state = AddProcessorState("Stateful")
         Assert.Equal(CsServiceIterationProcessorState.ThreadStatusEnum.Stopped, state.Status)
+        Assert.Null(state.LastDuration)
         Assert.Equal("Stopped", state.StatusTimingInformation)
         state.PollingInterval = 60
         state.Status = CsServiceIterationProcessorState.ThreadStatusEnum.Idle
@@ -147,6 +152,12 @@ Public Class ServiceSqlTests
         state.ClearStatusTimingInformation()
         Assert.StartsWith("Next Iteration in: In ", state.StatusTimingInformation)
         Assert.Equal("0h:01m:00s", state.PollingIntervalDescription)
+        state.LastCompleted = Nothing
+        Using conn = Open()
+            state.SaveEntity(conn)
+            state.EndSaveEntity()
+        End Using
+        Assert.True(IsDBNull(Scalar("SELECT LastCompletedUTC FROM ProcessorState WHERE Name = 'Stateful'")))
         Dim unsaved = InMemoryState()
         Assert.Throws(Of NotSupportedException)(Sub()
                                                     Using conn = Open()
@@ -236,6 +247,8 @@ Public Class ServiceSqlTests
                 Assert.Contains("Subject: Test Gateway @ Lab - Gateway Service Log File", message)
                 Assert.Contains("This Email was requested by tester.", message)
                 Assert.Contains("filename=" & LogFile.LogFileName, message.Replace("""", ""))
+                LogFile.EnterInformation("S7", "A line after the mail.")
+                Assert.Contains("A line after the mail.", TestLog.ReadToday())
             Finally
                 smtp.Kill()
             End Try

@@ -33,9 +33,12 @@ Public Class ServiceTests
         Dim undated = Path.Combine(LogFile.LogFileDirectory, TestLog.NAME & "_notadate.log")
         File.WriteAllText(old, "old")
         File.WriteAllText(undated, "?")
+        Dim tooShort = Path.Combine(LogFile.LogFileDirectory, TestLog.NAME & "_old.log")
+        File.WriteAllText(tooShort, "?")
         LogFile.DeleteLogHistory()
         Assert.False(File.Exists(old))
         Assert.False(File.Exists(undated))
+        Assert.False(File.Exists(tooShort))
         Assert.True(File.Exists(LogFile.LogFilePathName))
     End Sub
 
