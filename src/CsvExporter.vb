@@ -51,7 +51,9 @@ Public Class CsvExporter(Of TType)
     Using exportFile As FileStream = File.Create(exportLocation)
       ' File.Create replaces any existing file at exportLocation.
       Dim encoding As New UTF8Encoding(True)
-      Dim returnBytes As Byte() = encoding.GetPreamble().Concat(encoding.GetBytes(exportBuilder.ToString())).ToArray()
+      Dim preamble As Byte() = encoding.GetPreamble()
+      exportFile.Write(preamble, 0, preamble.Length)
+      Dim returnBytes As Byte() = encoding.GetBytes(exportBuilder.ToString())
       exportFile.Write(returnBytes, 0, returnBytes.Length)
     End Using
 
