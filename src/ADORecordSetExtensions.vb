@@ -179,10 +179,12 @@ Public Module ADORecordSetExtensions
                     {.ExceptionSource = ADORecordSetException.ExceptionSourceEnum.OldExcelVersion}
             Else
                 '*** Export recordSet to Excel.
-                objWks.Range("A" & Row).CopyFromRecordset(recordSetToExport)
+                Dim copiedRows As Integer = objWks.Range("A" & Row).CopyFromRecordset(recordSetToExport)
 
                 '*** Set border style around copied data
-                objWks.Range("A" & Row).Resize(recordSetToExport.RecordCount, recordSetToExport.Fields.Count).Borders.LineStyle = XlLineStyle.xlContinuous
+                If copiedRows > 0 Then
+                    objWks.Range("A" & Row).Resize(copiedRows, recordSetToExport.Fields.Count).Borders.LineStyle = XlLineStyle.xlContinuous
+                End If
             End If
 
 
