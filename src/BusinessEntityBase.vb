@@ -1146,31 +1146,34 @@ Public MustInherit Class BusinessEntityBase
                 databaseConnection = Me.SqlConnection
                 databaseConnection.Open()
             End If
-            Me.InitialiseLoadBuilder()
-            Me.BeforeLoadFromDatabaseStub(databaseConnection)
+            Try
+                Me.InitialiseLoadBuilder()
+                Me.BeforeLoadFromDatabaseStub(databaseConnection)
 
-            Using loadCommand As SqlClient.SqlCommand = Me.GetCommand
-                loadCommand.Connection = databaseConnection
-                loadCommand.CommandText = Me.GetCommandText
-                loadCommand.Transaction = databaseTransaction
+                Using loadCommand As SqlClient.SqlCommand = Me.GetCommand
+                    loadCommand.Connection = databaseConnection
+                    loadCommand.CommandText = Me.GetCommandText
+                    loadCommand.Transaction = databaseTransaction
 
-                ' GetCommandText applies the same emptiness test, so the WHERE text and its
-                ' parameters are always added together.
-                If Not Me.IsWhereBuilderEmpty Then loadCommand.Parameters.AddRange(Me.WhereBuilder.GetWhereParameters().ToArray)
+                    ' GetCommandText applies the same emptiness test, so the WHERE text and its
+                    ' parameters are always added together.
+                    If Not Me.IsWhereBuilderEmpty Then loadCommand.Parameters.AddRange(Me.WhereBuilder.GetWhereParameters().ToArray)
 
-                Using sqlReader As SqlClient.SqlDataReader = loadCommand.ExecuteReader
-                    If loadInParallel Then
-                        ParallelLoad(sqlReader)
-                    Else
-                        Me.Load(sqlReader)
-                    End If
+                    Using sqlReader As SqlClient.SqlDataReader = loadCommand.ExecuteReader
+                        If loadInParallel Then
+                            ParallelLoad(sqlReader)
+                        Else
+                            Me.Load(sqlReader)
+                        End If
+                    End Using
                 End Using
-            End Using
 
-            If connectionWasNothing Then
-                databaseConnection.Dispose()
-                databaseConnection = Nothing
-            End If
+            Finally
+                If connectionWasNothing Then
+                    databaseConnection.Dispose()
+                    databaseConnection = Nothing
+                End If
+            End Try
             Me.AfterLoadFromDatabaseStub(databaseConnection)
             Return Me.LoadedItems
         End Function
@@ -1304,9 +1307,9 @@ Public MustInherit Class BusinessEntityBase
         Private Function GetNewBusinessEntityInternal(ByVal [record] As IDataRecord) As TBusinessEntity
             Dim businessEntity As TBusinessEntity = Nothing
             Dim dictionaryKey As Object = Nothing
-            ' The lookup runs only when the dictionary has entries; otherwise dictionaryKey stays
-            ' Nothing.
-            If Me.ReloadLookupDictionary IsNot Nothing AndAlso Me.ReloadLookupDictionary.Count > 0 Then
+            ' The key is read whenever a lookup dictionary exists, even an empty one; otherwise
+            ' dictionaryKey stays Nothing.
+            If Me.ReloadLookupDictionary IsNot Nothing Then
                 dictionaryKey = [record].GetValue(Me.m_ReloadLookupDictionaryKeyOrdinal)
                 If Me.ReloadLookupDictionary.Contains(dictionaryKey) Then businessEntity = DirectCast(ReloadLookupDictionary(dictionaryKey), TBusinessEntity)
             End If
@@ -1770,7 +1773,7 @@ Public MustInherit Class BusinessEntityBase
 #End Region
 #Region "Permission Properties"
 #Region "Calculating Permissions For Properties"
-    Private Shared s_EntityDelegateDictionary As New Dictionary(Of String, Func(Of Object, Object))
+    Private Shared s_EntityDelegateDictionary As New ConcurrentDictionary(Of String, Func(Of Object, Object))
 
     Private Shared Function GetEntityFromMemberExpression(memberExpression As MemberExpression) As Object
         Dim memberType As Type = If(memberExpression.Expression, memberExpression).Type
@@ -1785,7 +1788,7 @@ Public MustInherit Class BusinessEntityBase
                 Expression.Convert(
                     Expression.MakeMemberAccess(If(memberExpression.Expression Is Nothing, Nothing, Expression.Convert(entityParam, memberType)), memberExpression.Member), GetType(Object)),
                 entityParam).Compile
-            s_EntityDelegateDictionary.Add(expressionKey, propertyDelegate)
+            s_EntityDelegateDictionary.TryAdd(expressionKey, propertyDelegate)
         End If
         Return If(memberExpression.Expression Is Nothing,
                     propertyDelegate.Invoke(Nothing),
