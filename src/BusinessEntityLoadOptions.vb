@@ -367,10 +367,14 @@ Public MustInherit Class BusinessEntityLoadOptions
 
             ' Rows where the column is NULL are excluded as well, because NULL <> value is never
             ' true.
-            fs.AppendLine("(<PrimaryTableAlias>.<Column> <> <ParameterValue>)")
+            If columnParameterValue Is Nothing Then
+                fs.AppendLine("(<PrimaryTableAlias>.<Column> IS NOT NULL)")
+            Else
+                fs.AppendLine("(<PrimaryTableAlias>.<Column> <> <ParameterValue>)")
+                fs.Replace("<ParameterValue>", AddSqlParameter(columnParameterValue).ParameterName)
+            End If
 
             fs.Replace("<Column>", columnDescriptor.DatabaseColumnName)
-            fs.Replace("<ParameterValue>", AddSqlParameter(columnParameterValue).ParameterName)
 
             FilterConditions.Add(fs.ToString)
 
@@ -475,8 +479,8 @@ Public MustInherit Class BusinessEntityLoadOptions
 
             If iDs.IsNullOrEmpty Then Return
 
-            ' A single ID is routed to the equality filter, so it becomes a parameter.
-            If iDs.Count = 1 Then Me.AddEqualityFilter(iDDescriptor, iDs.Single) : Return
+            ' A single ID on the primary table is routed to the equality filter, so it becomes a parameter.
+            If iDs.Count = 1 AndAlso tableAlias = "<PrimaryTableAlias>" Then Me.AddEqualityFilter(iDDescriptor, iDs.Single) : Return
 
             Dim fs As New Text.StringBuilder(64)
 
@@ -535,11 +539,11 @@ Public MustInherit Class BusinessEntityLoadOptions
                 Else
 
                     fs.Append(" AND <ForeignTable>.<Column> = <ColumnParameter>")
+                    fs.Replace("<ColumnParameter>", AddSqlParameter(foreignTableColumnValue).ParameterName)
 
                 End If
 
                 fs.Replace("<Column>", foreignTableColumnDescriptor.DatabaseColumnName)
-                fs.Replace("<ColumnParameter>", AddSqlParameter(foreignTableColumnValue).ParameterName)
 
             End If
 

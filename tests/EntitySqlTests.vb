@@ -112,7 +112,7 @@ Public Class EntitySqlTests
 
             Dim noName As New WidgetLoadOptions With {.UseNotName = True, .NotName = Nothing}
             Using table = noName.CreateAndPopulateFilterTable(conn)
-                Assert.Equal(0, CInt(Scalar(conn, "SELECT COUNT(*) FROM " & table.FilterTableName)))
+                Assert.Equal(4, CInt(Scalar(conn, "SELECT COUNT(*) FROM " & table.FilterTableName)))
             End Using
         End Using
     End Sub
