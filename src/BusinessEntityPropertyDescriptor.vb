@@ -388,7 +388,7 @@ Public Class BusinessEntityPropertyDescriptor
 
             ' Recursion stops at BusinessEntityBase, and each base type is cached in its own
             ' right.
-            Dim baseClassProperties = If(classType Is GetType(BusinessEntityBase), Nothing, GetPropertyDescriptors(classType.BaseType))
+            Dim baseClassProperties = If(classType Is GetType(BusinessEntityBase) OrElse classType.BaseType Is Nothing, Nothing, GetPropertyDescriptors(classType.BaseType))
 
             If baseClassProperties IsNot Nothing Then
                 For Each propertyDescriptorKeyValuePair In baseClassProperties
