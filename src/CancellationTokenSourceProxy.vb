@@ -48,8 +48,10 @@ Public Class CancellationTokenSourceProxy
   ''' <summary>Cancels the Cancellation Token contained within this proxy and Sets the IsCancelled Flag</summary>
   Public Sub Cancel()
     m_IsCancelled = True
-    ' If no source has been created yet, only the IsCancelled flag records the cancellation.
-    If m_CancellationTokenSource IsNot Nothing Then m_CancellationTokenSource.Cancel()
+    ' The source is created here if needed so that any token read later is already cancelled.
+    ' After Discard the getter returns Nothing and only the IsCancelled flag is set.
+    Dim cts As CancellationTokenSource = Me.CancellationTokenSource
+    If cts IsNot Nothing Then cts.Cancel()
   End Sub
 
   ''' <summary>Discards the Cancellation Token contained within this proxy and Sets the IsDiscarded Flag</summary>

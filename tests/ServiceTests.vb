@@ -88,7 +88,7 @@ Public Class ServiceTests
         Dim early As New CancellationTokenSourceProxy
         early.Cancel()
         Assert.True(early.IsCancelled)
-        Assert.False(early.CancellationTokenSource.IsCancellationRequested)
+        Assert.True(early.CancellationTokenSource.IsCancellationRequested)
         Dim proxy As New CancellationTokenSourceProxy
         Dim token = proxy.CancellationTokenSource.Token
         Assert.Same(proxy.CancellationTokenSource, proxy.CancellationTokenSource)
