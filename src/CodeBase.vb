@@ -391,6 +391,7 @@ Public MustInherit Class CodeBase
     Protected Shared Function GetLoadBuilder(Of TCode As {New, CodeBase})(commandTimeout As Integer?) As SqlLoadBuilderWithContext(Of TCode)
         Dim sqlLoadBuilder = BusinessEntityBaseWithSavePattern.GetLoadBuilder(Of TCode)()
         With sqlLoadBuilder
+            .CommandTimeout = commandTimeout
             ' The loader fills only the data key, never m_DomainNumber or m_CodeNumber. Loaded
             ' codes therefore get their key numbers through the lazy getters, which read Element1
             ' and Element2 of this key.
