@@ -56,9 +56,9 @@ Public Module ComWrapper
         ''' <remarks>All pre disposing actions will be run before disposing.</remarks>
         Protected Overridable Sub Dispose(disposing As Boolean)
             ' Runs before the release, so the action can still use the object. It runs on
-            ' every Dispose call, including repeated ones, and also when the object is
+            ' the first Dispose call only, and also when the object is
             ' Nothing.
-            If (Me.PreDisposedAction IsNot Nothing) Then
+            If (Not Me.m_IsDisposed AndAlso Me.PreDisposedAction IsNot Nothing) Then
                 Me.PreDisposedAction.Invoke(Me.m_ComObject)
             End If
 

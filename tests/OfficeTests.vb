@@ -89,14 +89,14 @@ Public Class OfficeTests
     End Sub
 
     <Fact>
-    Public Sub X9_WrapRunsThePreDisposeActionOnEachDispose()
+    Public Sub X9_WrapRunsThePreDisposeActionOnTheFirstDisposeOnly()
         Dim calls As New List(Of String)
         Dim wrapper = ComWrapper.Wrap("object", Sub(o) calls.Add(o))
         Assert.Equal("object", wrapper.WrappedObject)
         wrapper.Dispose()
         Assert.True(wrapper.IsDisposed)
         wrapper.Dispose()
-        Assert.Equal({"object", "object"}, calls)
+        Assert.Equal({"object"}, calls)
     End Sub
 
 End Class
