@@ -313,10 +313,10 @@ Public Class CsServiceIterationProcessorState
     <BusinessEntityPropertyDescriptor()>
     Public ReadOnly Property PollingIntervalDescription As String
         Get
-            ' Only the hours, minutes and seconds components are formatted, so whole days are
-            ' not part of the text; e.g. 3725 s shows "1h:02m:05s".
+            ' Whole days are folded into the hours, so 90000 s shows "25h:00m:00s"; e.g. 3725 s
+            ' shows "1h:02m:05s".
             Dim durationSpan As TimeSpan = TimeSpan.FromMilliseconds(PollingIntervalInMiliseconds)
-            Dim result As String = String.Format("{0}h:{1:D2}m:{2:D2}s", durationSpan.Hours, durationSpan.Minutes, durationSpan.Seconds)
+            Dim result As String = String.Format("{0}h:{1:D2}m:{2:D2}s", durationSpan.Days * 24 + durationSpan.Hours, durationSpan.Minutes, durationSpan.Seconds)
             Return result
         End Get
     End Property
