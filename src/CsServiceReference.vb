@@ -226,10 +226,10 @@ Public MustInherit Class CsServiceReference(Of TOnSiteObject As BusinessEntityBa
 
         If Me.PersistenceState = IPersistenceState.PersistenceStateEnum.Created Then
             b.AddPostSaveFunction(Function(sqlConn As SqlConnection, sqlTrans As SqlTransaction) As Integer
-                                      ' Reads the identity value for this table inside the same
-                                      ' transaction, so ID is available after the save without a
-                                      ' reload.
-                                      Using cmd As New SqlCommand("SELECT IDENT_CURRENT('" & Me.DatabaseTableName & "')", sqlConn, sqlTrans)
+                                      ' Reads the last identity value generated on this connection
+                                      ' inside the same transaction, so ID is available after the
+                                      ' save without a reload.
+                                      Using cmd As New SqlCommand("SELECT @@IDENTITY", sqlConn, sqlTrans)
                                           Me.m_ID = CInt(cmd.ExecuteScalar)
                                       End Using
 

@@ -291,7 +291,7 @@ Partial Public MustInherit Class IterationLog
          ' After the insert, the identity is read on the same connection and transaction and
          ' cached in m_ID, so the ID getter works without a data key.
          sql.AddPostSaveFunction(Function(sqlConn, sqlTrans)
-                                    Using cmd As New SqlClient.SqlCommand("SELECT IDENT_CURRENT('" & DatabaseTableName & "')", sqlConn, sqlTrans)
+                                    Using cmd As New SqlClient.SqlCommand("SELECT @@IDENTITY", sqlConn, sqlTrans)
                                        m_ID = CLng(cmd.ExecuteScalar)
                                     End Using
                                     Return 0

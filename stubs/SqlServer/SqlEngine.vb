@@ -589,6 +589,9 @@ Public Class SqlEngine
             ElseIf t.Is("SCOPE_IDENTITY") AndAlso callEnd > 0 Then
                 result.RemoveRange(i, callEnd - i + 1)
                 result.InsertRange(i, Tokenize("last_insert_rowid()"))
+            ElseIf t.Kind = TokenKind.Var AndAlso t.Text.Equals("@@IDENTITY", StringComparison.OrdinalIgnoreCase) Then
+                result.RemoveAt(i)
+                result.InsertRange(i, Tokenize("last_insert_rowid()"))
             ElseIf t.Is("GETDATE", "GETUTCDATE") AndAlso callEnd > 0 Then
                 Dim modifier = If(t.Is("GETDATE"), ", 'localtime'", "")
                 result.RemoveRange(i, callEnd - i + 1)
