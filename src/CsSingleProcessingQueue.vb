@@ -134,7 +134,7 @@ Public Class CsSingleProcessingQueue(Of T) : Inherits ConcurrentQueue(Of T)
     If t IsNot Nothing Then
       t.Abort()
       ' Items still queued remain. The next Enqueue starts a new thread for them.
-      Interlocked.Exchange(m_ProcessingThread, Nothing)
+      Interlocked.CompareExchange(m_ProcessingThread, Nothing, t)
     End If
   End Sub
 
@@ -143,7 +143,7 @@ Public Class CsSingleProcessingQueue(Of T) : Inherits ConcurrentQueue(Of T)
   ''' emptied and the ProcessingThread is assigned another thread then existing 
   ''' thread will end and this queue will be reassigned to the thread that owns it.
   ''' </summary>
-  Private Async Sub ProcessQueue()
+  Private Sub ProcessQueue()
     Thread.MemoryBarrier()
     Dim ct = Thread.CurrentThread
     Dim item As T = Nothing
@@ -183,7 +183,7 @@ Public Class CsSingleProcessingQueue(Of T) : Inherits ConcurrentQueue(Of T)
 
         If MyBase.TryPeek(item) Then
           ' The delay applies only between items, never after the last one.
-          If IterationDelay IsNot Nothing Then Await Task.Delay(CInt(IterationDelay))
+          If IterationDelay IsNot Nothing Then Thread.Sleep(CInt(IterationDelay))
         Else
           ' Clearing the field ends the loop and lets a later Enqueue start a fresh thread.
           Interlocked.Exchange(m_ProcessingThread, Nothing)
