@@ -109,7 +109,7 @@ Partial Public MustInherit Class CsSqlScript
     ' OBJECT_ID with type N'U' matches user tables only. The IF returns a row only when the table
     ' is found, so a missing table gives False. Null, empty or whitespace names throw before any
     ' SQL is built.
-    Return Exists("IF OBJECT_ID(N'[" & tableName & "]', N'U') IS NOT NULL SELECT NULL")
+    Return Exists("IF OBJECT_ID(N'" & tableName & "', N'U') IS NOT NULL SELECT NULL")
   End Function
 
 
@@ -124,7 +124,7 @@ Partial Public MustInherit Class CsSqlScript
     If String.IsNullOrWhiteSpace(tableName) Then Throw New ArgumentNullException("tableName", "tableName not specified")
     ' When the table is missing, OBJECT_ID yields NULL, no sys.columns row matches, and the result
     ' is False rather than an error.
-    Return Exists("SELECT NULL FROM sys.columns WHERE name = N'" & columnName & "' AND object_id = OBJECT_ID(N'[" & tableName & "]', N'U')")
+    Return Exists("SELECT NULL FROM sys.columns WHERE name = N'" & columnName & "' AND object_id = OBJECT_ID(N'" & tableName & "', N'U')")
   End Function
 
 
