@@ -78,9 +78,16 @@ Public MustInherit Class CsSqlScriptBase
         m_CommandTimeOut = commandTimeout
         Me.m_SqlTransaction = sqlConnection.BeginTransaction
 
-        ' This runs inside the first transaction but before the Try, so a failure here skips the
-        ' rollback and unlock.
-        Me.PreExecuteScriptWork()
+        ' This runs inside the first transaction but before the main Try; a failure here rolls back
+        ' that transaction, and no unlock is needed since the semaphore is not yet set.
+        Try
+            Me.PreExecuteScriptWork()
+        Catch
+            Me.m_SqlTransaction.Rollback()
+            Me.m_SqlTransaction.Dispose()
+            Me.m_SqlTransaction = Nothing
+            Throw
+        End Try
 
         '--->   Get the type specific Header info.
         Dim sqlLegacyScptVersion As String = String.Empty
@@ -97,6 +104,7 @@ Public MustInherit Class CsSqlScriptBase
         ' Each run gets its own ID. Comparing it at the end shows whether another run overwrote
         ' the semaphore.
         Dim CurrentRun As Guid = Guid.NewGuid
+        Dim semaphoreCommitted As Boolean = False
 
         Try
             ' Ensure we can run this script.
@@ -121,6 +129,7 @@ Public MustInherit Class CsSqlScriptBase
             ' Commit the semaphore at once so other sessions see the lock before the long script
             ' runs. The script itself then runs in a fresh transaction on the same connection.
             m_SqlTransaction.Commit()
+            semaphoreCommitted = True
             m_SqlTransaction.Dispose()
             m_SqlTransaction = databaseSqlConnection.BeginTransaction
             ExecuteSQLScriptStub()
@@ -156,12 +165,14 @@ Public MustInherit Class CsSqlScriptBase
             Dim databaseSqlConnection As SqlConnection = m_SqlTransaction.Connection
             m_SqlTransaction.Rollback()
             m_SqlTransaction.Dispose()
-            ' The failed work is rolled back first, and the semaphore is cleared in a separate
-            ' committed transaction so the lock is not left set. The original exception is then
-            ' rethrown.
-            m_SqlTransaction = databaseSqlConnection.BeginTransaction
-            SetDatabaseSemaphore(Nothing) ' Set database semaphore to nothing.
-            m_SqlTransaction.Commit()
+            ' The failed work is rolled back first, and, if this run committed the semaphore, it is
+            ' cleared in a separate committed transaction so the lock is not left set. The original
+            ' exception is then rethrown.
+            If semaphoreCommitted Then
+                m_SqlTransaction = databaseSqlConnection.BeginTransaction
+                SetDatabaseSemaphore(Nothing) ' Set database semaphore to nothing.
+                m_SqlTransaction.Commit()
+            End If
             Throw
 
         Finally
