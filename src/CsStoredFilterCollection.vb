@@ -62,7 +62,7 @@ Public Overrides Function MoveDown(executiveReportColumnServiceReference As CsSt
     If theIncrement IsNot Nothing Then
 
         ' Jankity fix...if the column is not yet saved in the server (sequence = int max), get it a valid number
-        If theIncrement.Sequence = Int32.MaxValue Then theIncrement.Sequence = GetNextSequenceNumber()
+        If theIncrement.Sequence = Int32.MaxValue Then theIncrement.Sequence = Me.Where(Function(s) s.Sequence <> Int32.MaxValue).Select(Function(s) s.Sequence).DefaultIfEmpty(-1).Max() + 1
 
         Dim newIncrement = executiveReportColumnServiceReference.Sequence
         executiveReportColumnServiceReference.Sequence = theIncrement.Sequence
