@@ -46,17 +46,18 @@ Public Class CsThreadBatchProcessor(Of T)
     ''' this call waits for it. The flag stays False, so items added later are never processed.
     ''' </summary>
     Public Sub AbortProcessing(tryProcessRemainingItems As Boolean)
-        If (Not Object.Equals(m_ProcessingThread, Nothing)) Then
+        Dim processingThread As Threading.Thread = m_ProcessingThread
+        If (Not Object.Equals(processingThread, Nothing)) Then
             If (tryProcessRemainingItems) Then
                 m_ContinueProcessing_External = False
                 ' Wakes the worker from its pause between passes so it sees the stop flag straight
                 ' away.
-                m_ProcessingThread.Interrupt()
-                m_ProcessingThread.Join()
+                processingThread.Interrupt()
+                processingThread.Join()
             Else
                 ' The worker catches the abort. The flag stays True, so the next added item starts
                 ' a new thread.
-                m_ProcessingThread.Abort()
+                processingThread.Abort()
                 Interlocked.Exchange(m_ProcessingThread, Nothing)
             End If
         End If
