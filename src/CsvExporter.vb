@@ -40,7 +40,7 @@ Public Class CsvExporter(Of TType)
                     String.Join(",",
                                 Me.ExportFunctions.Select(
                                                           Function(ef)
-                                                            Return """" & ef.Item2.Invoke(row) & """"
+                                                            Return """" & (ef.Item2.Invoke(row) & "").Replace("""", """""") & """"
                                                           End Function
                                                          )
                                )
