@@ -37,7 +37,7 @@ Public Class CsvImporter(Of TType)
 
       Dim columnLoadActions As New List(Of Action(Of TType, String))
       ' Populate load actions based on first line (column headers).
-      If Not PopulateLoadActions(parser.ReadFields(),
+      If Not PopulateLoadActions(If(parser.ReadFields(), New String() {}),
                                  columnLoadActions,
                                  errorString) Then
         Return Nothing
@@ -55,7 +55,7 @@ Public Class CsvImporter(Of TType)
         While fieldEnumerator.MoveNext() AndAlso
                 actionEnumerator.MoveNext()
 
-          Dim fieldString As String = fieldEnumerator.Current.ToString().Trim(""""c)
+          Dim fieldString As String = fieldEnumerator.Current.ToString()
           Dim loadAction = actionEnumerator.Current
 
           ' Blank fields are skipped, so the property keeps whatever value ConstructorFunction
