@@ -67,7 +67,11 @@ Public Module DataContext
             Dim targetEntity = reference.Target
             ' Puts the incoming entity into a reference whose target was collected; a live target
             ' is left in place.
-            Interlocked.CompareExchange(reference.Target, entity, Nothing)
+            SyncLock reference
+                If reference.Target Is Nothing Then
+                    reference.Target = entity
+                End If
+            End SyncLock
 
             If cacheWasRegistered Then
                 m_RegistrationCache.TryRemove(key, Nothing)
