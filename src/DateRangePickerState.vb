@@ -1144,7 +1144,7 @@ Public Class DateRangePickerState
 		With DateRangePickerStateSerialised
 			.Active = dateRangePickerState.Active
 			.DateType = dateRangePickerState.DateType
-			If HasStartDate Then .IncludeTimeComponent = dateRangePickerState.IncludeTimeComponent
+			If HasStartDate Or IsPeriodType Then .IncludeTimeComponent = dateRangePickerState.IncludeTimeComponent
 			If HasStartDate Then .Date1 = dateRangePickerState.Date1
 			If IsBetweenDates Then .Date2 = dateRangePickerState.Date2
 			If IsPeriodDuration Then .PeriodDuration = dateRangePickerState.PeriodDuration
