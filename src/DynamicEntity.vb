@@ -68,7 +68,7 @@ Public Class DynamicEntity
           dynamicEntityType.GetProperties(BindingFlags.DeclaredOnly Or BindingFlags.Instance Or BindingFlags.Public)
 
         Dim publicReadablePropertyDescriptors As IEnumerable(Of PropertyInfo) =
-          declaredInstancePropertyDescriptors.Where(Function(pi As PropertyInfo) pi.CanRead)
+          declaredInstancePropertyDescriptors.Where(Function(pi As PropertyInfo) pi.CanRead AndAlso pi.GetGetMethod() IsNot Nothing)
 
         ' Indexed properties are excluded because a descriptor cannot supply index arguments.
         Dim propertyDescriptorsFromZeroIndexGetters As IEnumerable(Of PropertyInfo) =
