@@ -18,12 +18,13 @@ Public Module EmailSupportMailBox
         Dim passwords = {"<password-1>", "<password-2>"}
 
         ' Tries each credential in turn and stops at the first send that returns True. If every
-        ' attempt fails, the caller is not told.
+        ' attempt fails, an SmtpException is thrown to the caller.
         For Each password In passwords
             If SendMail(additionalEmails, displayName, subject, body, attachments, password) Then
-                Exit For
+                Return
             End If
         Next
+        Throw New SmtpException("The message could not be sent with any of the configured credentials.")
     End Sub
 
     Private Function SendMail(additionalEmails As String, displayName As String, subject As String, body As String, attachments As IEnumerable(Of Attachment), password As String) As Boolean
@@ -68,6 +69,7 @@ Public Module EmailSupportMailBox
 
                 Return True
             Catch ex As SmtpException
+                message.Attachments.Clear()
                 Return False
             End Try
         End Using
