@@ -23,9 +23,13 @@ Public Module EnumExtensions
     <Extension()>
     Public Function GetDescription(ByVal thisEnum As [Enum]) As String
         ' A combined flags value or an undefined number has no matching field, so GetField
-        ' returns Nothing and GetCustomAttribute throws ArgumentNullException.
+        ' returns Nothing and there is no description.
+        Dim field = thisEnum.GetType().GetField(thisEnum.ToString())
+        If field Is Nothing Then
+            Return Nothing
+        End If
         Dim attributes = _
-                TryCast(Attribute.GetCustomAttribute(thisEnum.GetType().GetField(thisEnum.ToString()), _
+                TryCast(Attribute.GetCustomAttribute(field, _
                    GetType(DescriptionAttribute)), DescriptionAttribute)
 
         Return If(attributes Is Nothing, Nothing, attributes.Description)
