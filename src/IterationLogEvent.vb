@@ -136,7 +136,7 @@ Public Class IterationLogEvent
         If Me.PersistenceState = IPersistenceState.PersistenceStateEnum.Created Then
             sqlBldr.AddPostSaveFunction(
             Function(sqlConn As SqlClient.SqlConnection, sqlTrans As SqlClient.SqlTransaction) As Integer
-                Using sqlCmd As New SqlClient.SqlCommand("SELECT IDENT_CURRENT('" & DatabaseTableName & "')", sqlConn, sqlTrans)
+                Using sqlCmd As New SqlClient.SqlCommand("SELECT @@IDENTITY", sqlConn, sqlTrans)
                     m_ID = CLng(sqlCmd.ExecuteScalar())
                 End Using
                 ' The post-save function must return an Integer; Nothing converts to 0.
