@@ -289,6 +289,8 @@ Public Class LogFile
         Dim logFilesearch As String = s_LogFileNameStart & "_" & "*." & s_LogFileExtension
 
         For Each foundFile As FileInfo In logFolder.GetFiles(logFilesearch)
+            ' A longer name belongs to another base name that starts with this one and an underscore.
+            If foundFile.Name.Length > s_LogFileNameStart.Length + 1 + 8 + 1 + s_LogFileExtension.Length Then Continue For
             Try
                 ' First extract the Date-Stamp from the Log File name.
                 Dim dateStampString As String = foundFile.Name.Substring(s_LogFileNameStart.Length + 1, 8)
