@@ -317,7 +317,7 @@ Public Module MsOffice
 
     ''' <summary>
     ''' Reads the App Paths key for the executable from the per-user hive first, then the
-    ''' per-machine hive. The first key found wins and its default (unnamed) value is returned.
+    ''' per-machine hive. The first key found with a default (unnamed) value wins and that value is returned.
     ''' Returns Nothing when neither hive has the key.
     ''' </summary>
     Private Function GetComponentPath(component As OfficeComponent) As String
@@ -339,9 +339,9 @@ Public Module MsOffice
             ' hive. Any other error is logged and rethrown.
             Try
                 Using localAppRegKey As Microsoft.Win32.RegistryKey = localCurrentUseAppRegKey.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\App Paths\\" & compName, False)
-                    If Not localAppRegKey Is Nothing Then
-                        ' A key with no default value makes ToString throw here, and the general
-                        ' Catch logs and rethrows that.
+                    If Not localAppRegKey Is Nothing AndAlso localAppRegKey.GetValue(String.Empty) IsNot Nothing Then
+                        ' A key with no default value is skipped, and the search moves on to the
+                        ' next hive.
                         Return localAppRegKey.GetValue(String.Empty).ToString
                     End If
                 End Using
@@ -362,7 +362,7 @@ Public Module MsOffice
         Using localMachineAppRegKey As RegistryKey = Registry.LocalMachine
             Try
                 Using localAppRegKey As Microsoft.Win32.RegistryKey = localMachineAppRegKey.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\App Paths\\" & compName, False)
-                    If Not localAppRegKey Is Nothing Then
+                    If Not localAppRegKey Is Nothing AndAlso localAppRegKey.GetValue(String.Empty) IsNot Nothing Then
                         Return localAppRegKey.GetValue(String.Empty).ToString
                     End If
                 End Using
