@@ -200,7 +200,7 @@ Public Class MsProject
 			' Tasks without resources are paired with the empty project resource, so every
 			' task yields at least one assignment.
 			Return (From t In Me.Tasks Where Not (t.ProjectChild.AssignedResources.IsNullOrEmpty) _
-							 From r In t.ProjectChild.AssignedResources.OrderBy(Function(x) t.Name) _
+							 From r In t.ProjectChild.AssignedResources.OrderBy(Function(x) resourceDic(x.Identifier).UniqueIdentifier) _
 							 Select Tuple.Create(t, resourceDic(r.Identifier))).Union _
 					(From t In Me.Tasks Where t.ProjectChild.AssignedResources.IsNullOrEmpty _
 							Select Tuple.Create(t, MsProjectResource.GetEmptyProjectResource)) _
@@ -637,7 +637,7 @@ Public Class MsProjectExporter
 				Dim xmls As Xml.Serialization.XmlSerializer = New Xml.Serialization.XmlSerializer(msProject.GetType)
 				Dim xmlns As Xml.Serialization.XmlSerializerNamespaces = New Xml.Serialization.XmlSerializerNamespaces()
 				xmlns.Add(String.Empty, String.Empty)
-				xmls.Serialize(xmlw, msProject)
+				xmls.Serialize(xmlw, msProject, xmlns)
 			End Using
 
 			' The stream is rewound so that reading starts at the XML declaration.
