@@ -33,9 +33,8 @@ Public Class MsProjectBoolean
         Const TRUE_XML_VALUE As String = "1"
         Const FALSE_XML_VALUE As String = "0"
 
-        ' Reads the text, then consumes the closing tag so the reader ends past this element.
-        Dim xmlValue As String = reader.ReadContentAsString
-        reader.ReadEndElement()
+        ' Reads the element's text, consuming its tags so the reader ends past this element.
+        Dim xmlValue As String = reader.ReadElementContentAsString()
 
         Select Case xmlValue
             Case TRUE_XML_VALUE
