@@ -1,6 +1,7 @@
 Imports System.Runtime.InteropServices
 Imports System.Net
 Imports System.Net.NetworkInformation
+Imports System.Net.Sockets
 Imports System.Text.RegularExpressions
 
 Public Module NetworkInterface
@@ -18,8 +19,27 @@ Public Module NetworkInterface
     Private Function GetBestInterface(destinationAddress As UInteger, ByRef bestInterfaceIndex As IntPtr) As ResultEnum
     End Function
 
+    ''' <summary>
+    ''' Returns the index of the interface Windows would use to reach an address given as a sockaddr.
+    ''' </summary>
+    <DllImport("iphlpapi.dll")>
+    Private Function GetBestInterfaceEx(destinationAddress As Byte(), ByRef bestInterfaceIndex As Integer) As ResultEnum
+    End Function
+
     Public Function GetBestIndex(ByVal destinationAddress As IPAddress) As Integer
         Try
+            If destinationAddress.AddressFamily = AddressFamily.InterNetworkV6 Then
+                Dim sockAddr As SocketAddress = New IPEndPoint(destinationAddress, 0).Serialize
+                Dim sockAddrBytes(sockAddr.Size - 1) As Byte
+                For i As Integer = 0 To sockAddr.Size - 1
+                    sockAddrBytes(i) = sockAddr(i)
+                Next
+                Dim indexEx As Integer = 0
+                If NetworkInterface.GetBestInterfaceEx(sockAddrBytes, indexEx) = ResultEnum.Success Then
+                    Return indexEx
+                End If
+                Return -1
+            End If
             Dim uAddr As UInteger = BitConverter.ToUInt32(destinationAddress.GetAddressBytes, 0)
 
             Dim index As IntPtr = IntPtr.Zero
