@@ -74,6 +74,7 @@ Public Class NumberRangePickerState
                 OnPropertyChanging()
                 m_Reverse = value
                 OnPropertyChanged(ReverseDescriptor, PropertyChangeBehaviourEnum.DefaultBehaviour)
+                OnPropertyChanged(FriendlyDescriptionDescriptor, PropertyChangeBehaviourEnum.DefaultBehaviour)
             End If
         End Set
     End Property
@@ -118,6 +119,7 @@ Public Class NumberRangePickerState
             OnPropertyChanging()
             m_NumberRangeCondition = value
             OnPropertyChanged(NumberRangeConditionDescriptor, PropertyChangeBehaviourEnum.DefaultBehaviour)
+            OnPropertyChanged(FriendlyDescriptionDescriptor, PropertyChangeBehaviourEnum.DefaultBehaviour)
         End Set
     End Property
 
