@@ -137,10 +137,10 @@ Public Class SequencedList(Of TSequencedItem As ISequencedItem)
 
 
     Public Sub Resequence()
+        Me.m_IndexDictionary = Nothing
         If Me.ResequenceSuppressor.IsSuppressed() Then
             Me.m_ResequenceNeeded = True
         Else
-            Me.m_IndexDictionary = Nothing
             Me.m_StoredItems.OrderBy(Function(x) x.Sequence).ToList.ForEachWithIndex(
                 Sub(x, i) x.Sequence = i + 1)
         End If
