@@ -384,11 +384,13 @@ Public Class SqlLoadBuilderWithContext(Of TBusinessEntity As BusinessEntityBase)
                     ' IsReloading checks stop a second row for the same entity from starting
                     ' it twice.
                     If Me.BeginLoadEntity Then
-                        If entity.PersistenceState = IPersistenceState.PersistenceStateEnum.Created Then
-                            If Not entity.IsLoading Then entity.BeginLoadEntity()
-                        Else
-                            If Not entity.IsReloading Then entity.BeginReloadEntity()
-                        End If
+                        SyncLock entity
+                            If entity.PersistenceState = IPersistenceState.PersistenceStateEnum.Created Then
+                                If Not entity.IsLoading Then entity.BeginLoadEntity()
+                            Else
+                                If Not entity.IsReloading Then entity.BeginReloadEntity()
+                            End If
+                        End SyncLock
                     End If
                     For Each column In m_Columns.Where(Function(c) c.CanPopulateEntity(entity))
                         ' Cancelling part way through keeps the entity, half populated, in the
