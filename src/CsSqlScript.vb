@@ -1920,6 +1920,7 @@ Partial Public MustInherit Class CsSqlScript
       End Function
 
       Public Sub AppendSqlCommandText(commandTextBuilder As StringBuilder, sqlCommand As SqlCommand, ByRef parameterIndex As Integer)
+        If m_SubComponents.Any() Then commandTextBuilder.Append("(")
         If Not String.IsNullOrEmpty(m_Condition) Then
           commandTextBuilder.Append(m_Condition)
         ElseIf Not String.IsNullOrEmpty(m_ColumnName) Then
@@ -1939,7 +1940,6 @@ Partial Public MustInherit Class CsSqlScript
         End If
 
         If m_SubComponents.Any() Then
-          commandTextBuilder.Append("(")
           For Each component In m_SubComponents
             If Not String.IsNullOrEmpty(component.Key) Then
               commandTextBuilder.Append(" ").Append(component.Key).Append(" ")

@@ -17,8 +17,8 @@ Public Class SqlWhereBuilder
 
     ''' <summary>
     ''' A node holds either its own condition text or a list of children. Each child is keyed by
-    ''' "AND", by "OR", or by an empty key when it comes first. Parse writes the condition, then
-    ''' writes any children inside one pair of parentheses.
+    ''' "AND", by "OR", or by an empty key when it comes first. When there are children, Parse
+    ''' writes the condition and the children inside one pair of parentheses.
     ''' </summary>
     Public Class SqlWhereComponent
         Private m_SubComponents As New List(Of KeyValuePair(Of String, SqlWhereBuilder.SqlWhereComponent))
@@ -131,9 +131,9 @@ Public Class SqlWhereBuilder
         Public Sub Parse(whereTextBuilder As StringBuilder)
             ' Appending a Nothing condition adds no text, which lets a group write only its
             ' parentheses.
+            If m_SubComponents.Any Then whereTextBuilder.Append("(")
             whereTextBuilder.Append(m_Condition)
             If m_SubComponents.Any Then
-                whereTextBuilder.Append("(")
                 For Each whereComponent As KeyValuePair(Of String, SqlWhereComponent) In m_SubComponents
                     If Not String.IsNullOrEmpty(whereComponent.Key) Then
                         whereTextBuilder.Append(" ").Append(whereComponent.Key).Append(" ")
