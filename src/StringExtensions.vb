@@ -135,7 +135,7 @@ Public Module StringExtensions
                         Tuple.Create("}"c, "%7D"),
                         Tuple.Create("|"c, "%7C"),
                         Tuple.Create("\"c, "%5C"),
-                        Tuple.Create("^"c, "%7E"),
+                        Tuple.Create("^"c, "%5E"),
                         Tuple.Create("~"c, "%7E"),
                         Tuple.Create("["c, "%5B"),
                         Tuple.Create("]"c, "%5D"),
