@@ -52,10 +52,16 @@ Public Module TempFolderCleanup
             LogFile.EnterException("TempFolderCleanup.DeleteOldFilesInFolder", ex, "While removing the read-only flag on a file.")
           End Try
 
-          ' Files still read-only are skipped. A failed Delete goes to the outer Catch, which ends
-          ' the whole pass and leaves the remaining files.
+          ' Files still read-only are skipped. A failed Delete is logged, and the loop moves on to
+          ' the next file.
           If (Not fileToDelete.IsReadOnly) Then
-            fileToDelete.Delete()
+            Try
+              fileToDelete.Delete()
+            Catch ex As IOException
+              LogFile.EnterException("TempFolderCleanup.DeleteOldFilesInFolder", ex, "While deleting a file in the Temporary Folders")
+            Catch ex As UnauthorizedAccessException
+              LogFile.EnterException("TempFolderCleanup.DeleteOldFilesInFolder", ex, "While deleting a file in the Temporary Folders")
+            End Try
           End If
 
         Next
