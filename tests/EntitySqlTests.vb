@@ -160,6 +160,11 @@ Public Class EntitySqlTests
         Assert.Equal({141, 143}, list.Select(Function(w) w.ID).OrderBy(Function(id) id))
         Assert.Same(widgets(0), list.Single(Function(w) w.ID = 141))
         Assert.Equal("Long lever", widgets(0).Name)
+        For Each deleted In list.ToList
+            list.Remove(deleted)
+        Next
+        Widget.LoadWithOlderBuilder(connectivity, inParallel:=False, reloadInto:=list)
+        Assert.Empty(list)
     End Sub
 
     ''' <summary>Writes widgets with their row versions, given as (ID, name, version) triples.</summary>

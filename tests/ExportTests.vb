@@ -27,7 +27,7 @@ Public Class ExportTests
 
     <Fact>
     Public Sub X1_X2_CsvWrittenByTheExporterReadsBackIntoEqualEntities()
-        Dim people = {New Person With {.Name = "Ann, Jr", .Age = 30, .Email = "ann@example.com"}, New Person With {.Name = "Bob", .Age = 41}}
+        Dim people = {New Person With {.Name = "Ann, Jr", .Age = 30, .Email = "ann@example.com"}, New Person With {.Name = "Bob ""B""", .Age = 41}}
         Dim file = TempFile(".csv")
         Try
             NewExporter().GenerateCsvFile(people, file)

@@ -84,6 +84,7 @@ Public Class MoreHelperTests
         gateways.Remove(GatewayApplicationEnum.Databuild)
         Assert.Equal(GatewayApplicationEnum.SapEcmZaldatec, gateways)
         Assert.False(gateways.Contains(GatewayApplicationEnum.Databuild Or GatewayApplicationEnum.SapEcmZaldatec))
+        Assert.Null((GatewayApplicationEnum.Databuild Or GatewayApplicationEnum.SapEcmZaldatec).GetDescription())
     End Sub
 
     <Fact>
@@ -172,6 +173,9 @@ Public Class MoreHelperTests
         Assert.Throws(Of Exception)(Function() builder.Where("z = 3"))
         Assert.Throws(Of Exception)(Function() New SqlWhereBuilder().AndWhere("z = 3"))
         Assert.Equal(String.Empty, New SqlWhereBuilder().Parse())
+        Dim direct As New SqlWhereBuilder
+        direct.Where(New SqlWhereBuilder.SqlWhereComponent("a = 1", direct).Or("b = 2"))
+        Assert.Equal("WHERE ((a = 1 OR b = 2))", direct.Parse())
     End Sub
 
     <Fact>

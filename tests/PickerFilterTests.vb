@@ -106,6 +106,8 @@ Public Class PickerFilterTests
         Assert.Equal(between.EndDate, copy.EndDate)
         Assert.Equal(between.FriendlyDescription, copy.FriendlyDescription)
         Assert.Equal(between.FriendlyDescription, DateRangePickerState.Clone(between).FriendlyDescription)
+        Dim withTime As New DateRangePickerState With {.Active = True, .DateType = DateRangePickerState.DateTypeEnum.WithinTheLastPeriod, .PeriodDuration = 1, .IncludeTimeComponent = True}
+        Assert.True(DateRangePickerState.Deserialise(DateRangePickerState.Serialise(withTime)).IncludeTimeComponent)
     End Sub
 
     <Fact>

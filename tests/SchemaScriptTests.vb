@@ -69,6 +69,8 @@ Public Class SchemaScriptTests
         m_Sql.Execute("UPDATE SchemaInfo SET Semaphore = '" & Guid.NewGuid.ToString & "'")
         Assert.Equal(CsSqlScriptBase.SQLScriptExecutionEnum.UpgradeInProgress, Run(New TestScript(2), printed))
         Assert.Contains("Upgrade is already in progress.", printed)
+        Assert.Throws(Of TimeoutException)(Sub() Run(New TestScript(2) With {.VersionReadFails = True}, printed))
+        Assert.False(IsDBNull(Scalar("SELECT Semaphore FROM SchemaInfo")))
 
         m_Sql.Execute("DELETE FROM SchemaInfo")
         Assert.Equal(CsSqlScriptBase.SQLScriptExecutionEnum.VersionMismatch, Run(New TestScript(5), printed))

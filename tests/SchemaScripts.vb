@@ -6,6 +6,7 @@ Public Class TestScript
 
     Private ReadOnly m_Version As Integer
     Public Stub As Action(Of TestScript)
+    Public VersionReadFails As Boolean
 
     Public Sub New(version As Integer)
         m_Version = version
@@ -54,6 +55,7 @@ Public Class TestScript
     End Sub
 
     Protected Overrides Function GetDatabaseVersion() As Integer
+        If VersionReadFails Then Throw New TimeoutException("Lock request time out period exceeded.")
         Return [Select](Of Integer)("Version", "FROM SchemaInfo")
     End Function
 

@@ -233,6 +233,10 @@ Public Class ServiceSqlTests
 
     <Fact>
     Public Sub S7_EmailerMailsTodaysLogToSupport()
+        Dim stillRequested = True
+        TestLog.RunOneIteration(New LogFileEmailerProcessor With {.ProcessorState = InMemoryState(), .GatewayName = "Test Gateway", .InstanceLocation = "Lab",
+            .GetEmailLogFileToSupport = Function() stillRequested, .UpdateEmailLogFileToSupport = Sub(value) stillRequested = value})
+        Assert.True(stillRequested)
         Dim mailDirectory = Path.Combine(Path.GetTempPath(), "FoundationMail" & Guid.NewGuid.ToString("N"))
         Using smtp = Process.Start(New ProcessStartInfo("/usr/bin/python3", $"-m aiosmtpd -n -l 127.0.0.1:587 -c aiosmtpd.handlers.Mailbox {mailDirectory}") With {.UseShellExecute = False})
             Try
