@@ -30,9 +30,6 @@ Public Class MsProjectBoolean
     End Property
 
     Public Sub ReadXml(reader As System.Xml.XmlReader) Implements System.Xml.Serialization.IXmlSerializable.ReadXml
-        Const TRUE_XML_VALUE As String = "1"
-        Const FALSE_XML_VALUE As String = "0"
-
         ' Reads the element's text, consuming its tags so the reader ends past this element.
         Dim xmlValue As String = reader.ReadElementContentAsString()
 
