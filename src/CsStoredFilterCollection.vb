@@ -29,34 +29,34 @@ Public Class CsStoredFilterCollection
     ''' Returns the neighbour swapped with, or Nothing when the list is not sorted by ascending
     ''' Sequence or no move happened.
     ''' </summary>
-    Public Overrides Function MoveUp(executiveReportColumnServiceReferenceMovingUp As CsStoredFilter) As CsStoredFilter
+    Public Overrides Function MoveUp(storedFilterMovingUp As CsStoredFilter) As CsStoredFilter
         ' If not sorted by sequence, stop
         If Not IsSortedBySequenceAscending() Then Return Nothing
 
         ' Jankity fix...if the column is not yet saved in the server (sequence = int min), get it a valid number
-        If executiveReportColumnServiceReferenceMovingUp.Sequence = Int32.MinValue Then executiveReportColumnServiceReferenceMovingUp.Sequence = GetNextSequenceNumber()
+        If storedFilterMovingUp.Sequence = Int32.MinValue Then storedFilterMovingUp.Sequence = GetNextSequenceNumber()
 
         ' Find what the base class thinks should be switched
-        Dim theDecrement = MyBase.MoveUp(executiveReportColumnServiceReferenceMovingUp)
+        Dim theDecrement = MyBase.MoveUp(storedFilterMovingUp)
 
         ' Swap the sequences too
         If theDecrement IsNot Nothing Then
             ' The base call only moves the item, so the sequences are swapped to keep the numbers
             ' matching the new order.
-            Dim newIncrement = executiveReportColumnServiceReferenceMovingUp.Sequence
-            executiveReportColumnServiceReferenceMovingUp.Sequence = theDecrement.Sequence
+            Dim newIncrement = storedFilterMovingUp.Sequence
+            storedFilterMovingUp.Sequence = theDecrement.Sequence
             theDecrement.Sequence = newIncrement
         End If
 
         Return theDecrement
     End Function
 
-Public Overrides Function MoveDown(executiveReportColumnServiceReference As CsStoredFilter) As CsStoredFilter
+Public Overrides Function MoveDown(storedFilterMovingDown As CsStoredFilter) As CsStoredFilter
     ' If not sorted by sequence, stop
     If Not IsSortedBySequenceAscending() Then Return Nothing
 
     ' Find what the base class thinks should be switched
-    Dim theIncrement = MyBase.MoveDown(executiveReportColumnServiceReference)
+    Dim theIncrement = MyBase.MoveDown(storedFilterMovingDown)
 
     ' Swap the sequences too
     If theIncrement IsNot Nothing Then
@@ -64,8 +64,8 @@ Public Overrides Function MoveDown(executiveReportColumnServiceReference As CsSt
         ' Jankity fix...if the column is not yet saved in the server (sequence = int max), get it a valid number
         If theIncrement.Sequence = Int32.MaxValue Then theIncrement.Sequence = Me.Where(Function(s) s.Sequence <> Int32.MaxValue).Select(Function(s) s.Sequence).DefaultIfEmpty(-1).Max() + 1
 
-        Dim newIncrement = executiveReportColumnServiceReference.Sequence
-        executiveReportColumnServiceReference.Sequence = theIncrement.Sequence
+        Dim newIncrement = storedFilterMovingDown.Sequence
+        storedFilterMovingDown.Sequence = theIncrement.Sequence
         theIncrement.Sequence = newIncrement
     End If
 
