@@ -646,8 +646,7 @@ Public Class MsProjectExporter
 			' StreamReader recognises the UTF-8 byte order mark written by the writer and
 			' leaves it out of the returned string.
 			Using sr As IO.StreamReader = New IO.StreamReader(ms)
-				Dim xmlCusteeInfo As String = sr.ReadToEnd
-				Return xmlCusteeInfo
+				Return sr.ReadToEnd
 			End Using
 
 		End Using
