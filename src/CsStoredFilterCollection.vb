@@ -62,7 +62,7 @@ Public Overrides Function MoveDown(storedFilterMovingDown As CsStoredFilter) As 
     If theIncrement IsNot Nothing Then
 
         ' Jankity fix...if the column is not yet saved in the server (sequence = int max), get it a valid number
-        If theIncrement.Sequence = Int32.MaxValue Then theIncrement.Sequence = Me.Where(Function(s) s.Sequence <> Int32.MaxValue).Select(Function(s) s.Sequence).DefaultIfEmpty(-1).Max() + 1
+        If theIncrement.Sequence = Int32.MaxValue Then theIncrement.Sequence = GetNextSequenceNumber()
 
         Dim newIncrement = storedFilterMovingDown.Sequence
         storedFilterMovingDown.Sequence = theIncrement.Sequence
@@ -82,9 +82,11 @@ End Function
     End Function
 
     Public Function GetNextSequenceNumber() As Integer
-        ' An empty list starts at 0, while Resequence numbers from 1.
-        If Not Any() Then Return 0
-        Return Me.Max(Function(s) s.Sequence) + 1
+        ' An empty list starts at 0, while Resequence numbers from 1. Filters still holding the
+        ' unsaved marker Int32.MaxValue are left out, so adding one cannot overflow.
+        Dim numberedFilters = Me.Where(Function(s) s.Sequence <> Int32.MaxValue)
+        If Not numberedFilters.Any() Then Return 0
+        Return numberedFilters.Max(Function(s) s.Sequence) + 1
     End Function
 
     Public Function IsLastInSequence(filterToCheck As CsStoredFilter) As Boolean
