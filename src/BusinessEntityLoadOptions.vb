@@ -286,11 +286,15 @@ Public MustInherit Class BusinessEntityLoadOptions
 
             End If
 
-            ' For example, a column "ItemID" typed SqlDbType.Int becomes "ItemID Int NOT NULL". The
-            ' key columns together form one PRIMARY KEY, put after the columns.
-            Dim pkColList = PrimaryKeyColumns.Select(Function(bepd) String.Format("{0} {1} NOT NULL",
+            ' For example, a column "ItemID" typed SqlDbType.Int becomes "ItemID Int NOT NULL", and
+            ' text and decimal columns take the length, precision and scale of their descriptor,
+            ' as in "Name NVarChar(50) NOT NULL". The key columns together form one PRIMARY KEY,
+            ' put after the columns.
+            Dim pkColList = PrimaryKeyColumns.Select(Function(bepd) String.Format("{0} {1}{2} NOT NULL",
                                                                                    bepd.DatabaseColumnName,
-                                                                                   bepd.DatabaseType.ToString))
+                                                                                   bepd.DatabaseType.ToString,
+                                                                                   If(bepd.DatabaseType = SqlDbType.Decimal AndAlso bepd.Precision > 0, String.Format("({0}, {1})", bepd.Precision, bepd.Scale),
+                                                                                      If({SqlDbType.Char, SqlDbType.NChar, SqlDbType.VarChar, SqlDbType.NVarChar}.Contains(bepd.DatabaseType.Value), String.Format("({0})", bepd.MaxLength), String.Empty))))
 
             ' Trim removes a trailing comma on the last CTE. When there are no CTEs, Replace with
             ' Nothing removes the marker.

@@ -385,9 +385,9 @@ Public Class CsBindingList(Of T)
     Public Overloads Function Find(prop As PropertyDescriptor, key As Object) As T
 
         For Each ent In Me
-            ' The property value must not be Nothing for any item checked before a match.
+            ' Items whose property value is Nothing are passed over unless the key is Nothing.
             ' Without a match, Nothing (the default of T) is returned.
-            If prop.GetValue(ent).Equals(key) Then
+            If Object.Equals(prop.GetValue(ent), key) Then
                 Return ent
             End If
         Next
@@ -535,7 +535,7 @@ Public Class CsBindingList(Of T)
 
         For i As Integer = 0 To (Me.Count - 1)
             Dim element As T = Item(i)
-            If prop.GetValue(element).Equals(key) Then _
+            If Object.Equals(prop.GetValue(element), key) Then _
                 Return i
         Next
 

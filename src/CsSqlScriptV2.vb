@@ -493,9 +493,10 @@ Partial Public MustInherit Class CsSqlScriptV2
 #Region " Friend Methods "
 
         ''' <summary>
-        ''' A foreign key that involves a column is added right after that column. This runs
-        ''' whether or not the column was newly added, and AddForeignKey skips keys that already
-        ''' exist. Keys that touch none of the defined columns are not added here.
+        ''' A foreign key is added right after the last defined column that it involves, so all of
+        ''' its defined columns exist by then. This runs whether or not the columns were newly
+        ''' added, and AddForeignKey skips keys that already exist. Keys that touch none of the
+        ''' defined columns are not added here.
         ''' </summary>
         Public Function AddColumns() As List(Of SqlColumn)
             Return ActionColumns(Function(c)
@@ -503,7 +504,7 @@ Partial Public MustInherit Class CsSqlScriptV2
                                      ' ReferencesColumn compares tables by reference and names
                                      ' case-sensitively, so only columns defined on this
                                      ' SqlTable instance match.
-                                     m_ForeignKeys.Where(Function(fk) fk.ReferencesColumn(c)).ToList.ForEach(Sub(fk) fk.AddForeignKey())
+                                     m_ForeignKeys.Where(Function(fk) fk.ReferencesColumn(c) AndAlso Not m_Columns.Skip(m_Columns.IndexOf(c) + 1).Any(AddressOf fk.ReferencesColumn)).ToList.ForEach(Sub(fk) fk.AddForeignKey())
                                      Return result
                                  End Function)
         End Function

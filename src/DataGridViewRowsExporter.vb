@@ -201,11 +201,11 @@ Public Module DataGridViewRowsExporter
                         Or adoField.Type = DataTypeEnum.adLongVarWChar _
                         Or adoField.Type = DataTypeEnum.adVarChar _
                         Or adoField.Type = DataTypeEnum.adLongVarChar Then
-                                    ' In a text field only strings and enum names are stored. Any
-                                    ' other value leaves the field empty.
+                                    ' In a text field strings are stored as they are, and any
+                                    ' other value, such as an enum's name, as its text.
                                     If GetType(String).IsAssignableFrom(cellValue.GetType) Then
                                         adoField.Value = cellValue
-                                    ElseIf TypeOf cellValue Is System.Enum Then
+                                    Else
                                         adoField.Value = cellValue.ToString
                                     End If
                                 Else
@@ -645,25 +645,32 @@ Public Module DataGridViewRowsExporter
                             ' format.
                             Return String.Empty.PadLeft(vbPrecision.GetValueOrDefault, "0"c)
 
+                        Case "F"c
+                            ' For a culture with ".", "F2" yields "0.00". No precision, or a
+                            ' precision of zero, drops the decimal part.
+                            Return "0" & If(vbPrecision.GetValueOrDefault > 0, numberFormat.NumberDecimalSeparator & String.Empty.PadLeft(vbPrecision.Value, "0"c), String.Empty)
+
                         Case "N"c
-                            ' For a culture with "," groups of 3 and ".", "N2" yields "#,###.##".
+                            ' For a culture with "," groups of 3 and ".", "N2" yields "#,##0.00".
                             ' No precision, or a precision of zero, drops the decimal part.
-                            Return "#" & numberFormat.NumberGroupSeparator & String.Empty.PadLeft(numberFormat.NumberGroupSizes.FirstOrDefault, "#"c) & If(vbPrecision.HasValue AndAlso vbPrecision.Value > 0, numberFormat.NumberDecimalSeparator & String.Empty.PadLeft(vbPrecision.GetValueOrDefault, "#"c), String.Empty)
+                            Return "#" & numberFormat.NumberGroupSeparator & "0".PadLeft(numberFormat.NumberGroupSizes.FirstOrDefault, "#"c) & If(vbPrecision.HasValue AndAlso vbPrecision.Value > 0, numberFormat.NumberDecimalSeparator & String.Empty.PadLeft(vbPrecision.GetValueOrDefault, "0"c), String.Empty)
 
                         Case "P"c
                             ' This returns "0%" with the culture's percent symbol, and the
                             ' precision is ignored.
                             Return 0 & numberFormat.PercentSymbol
+
                     End Select
                 End If
             Case Else
         End Select
 
         ' Other formats are copied section by section, with apostrophes removed and the text
-        ' between 0 and # placeholders quoted as literals. For example, "0 kg" becomes ""0" kg".
+        ' between 0 and # placeholders, decimal points and group separators quoted as literals.
+        ' For example, "0 kg" becomes ""0" kg" and "0.0" becomes ""0"".""0"".
         ' Numeric types with no format get Nothing.
         If String.IsNullOrEmpty(visualBasicFormat) Then Return Nothing
-        Dim cSharpFormats As IEnumerable(Of String) = visualBasicFormat.Replace("'", String.Empty).Split({";"c}).Select(Function(ss) String.Join("0", ss.Split("0"c).Select(Function(ss2) String.Join("#", ss2.Split("#"c).Select(Function(s) Chr(34) & s & Chr(34))))))
+        Dim cSharpFormats As IEnumerable(Of String) = visualBasicFormat.Replace("'", String.Empty).Split({";"c}).Select(Function(ss) String.Join("0", ss.Split("0"c).Select(Function(ss2) String.Join("#", ss2.Split("#"c).Select(Function(ss3) String.Join(".", ss3.Split("."c).Select(Function(ss4) String.Join(",", ss4.Split(","c).Select(Function(s) Chr(34) & s & Chr(34))))))))))
         Return String.Join(";", cSharpFormats)
     End Function
 

@@ -198,10 +198,13 @@ Public Module DataGridViewRowsExporterEPPlus
                         Case "D"c
                             ' "D5" gives "00000"; "D" with no digits gives an empty string.
                             Return String.Empty.PadLeft(numberOfDecimals.GetValueOrDefault, "0"c)
+                        Case "F"c
+                            ' With ".", "F2" gives "0.00" and "F" alone gives "0".
+                            Return "0" & If(numberOfDecimals.GetValueOrDefault > 0, numberFormat.NumberDecimalSeparator & String.Empty.PadLeft(numberOfDecimals.Value, "0"c), String.Empty)
                         Case "N"c
-                            ' With "," and group size 3, "N2" gives "#,###.##" and "N" alone gives
-                            ' "#,###".
-                            Return "#" & numberFormat.NumberGroupSeparator & String.Empty.PadLeft(numberFormat.NumberGroupSizes.FirstOrDefault, "#"c) & If(numberOfDecimals.HasValue AndAlso numberOfDecimals.Value > 0, numberFormat.NumberDecimalSeparator & String.Empty.PadLeft(numberOfDecimals.GetValueOrDefault, "#"c), String.Empty)
+                            ' With "," and group size 3, "N2" gives "#,##0.00" and "N" alone gives
+                            ' "#,##0".
+                            Return "#" & numberFormat.NumberGroupSeparator & "0".PadLeft(numberFormat.NumberGroupSizes.FirstOrDefault, "#"c) & If(numberOfDecimals.HasValue AndAlso numberOfDecimals.Value > 0, numberFormat.NumberDecimalSeparator & String.Empty.PadLeft(numberOfDecimals.GetValueOrDefault, "0"c), String.Empty)
                         Case "P"c
                             ' This always gives "0" plus the culture's percent symbol, whatever
                             ' the digit count. Excel multiplies the value by 100 for display.
@@ -215,13 +218,12 @@ Public Module DataGridViewRowsExporterEPPlus
         End If
         'All other values have ' removed from their formatting and their literal parts quoted, since we have a "text" value
         Return String.Join(";", visualBasicFormat.Replace("'", String.Empty).Split(";"c).Select(Function(ss)
-                                                                                                    ' Only 0 and # stay as placeholders; every piece
+                                                                                                    ' Only 0, #, "." and "," stay as they are; every piece
                                                                                                     ' between them, including empty ones, becomes a
                                                                                                     ' quoted literal, and each ";" section is handled
-                                                                                                    ' separately. For example, "#-0" becomes ""#"-"0"".
-                                                                                                    ' Characters such as "." or "," therefore end up as
-                                                                                                    ' literal text.
-                                                                                                    Return String.Join("0", ss.Split("0"c).Select(Function(ss2) String.Join("#", ss2.Split("#"c).Select(Function(s) Chr(34) & s & Chr(34)))))
+                                                                                                    ' separately. For example, "#-0" becomes ""#"-"0"",
+                                                                                                    ' and "0.0" becomes ""0"".""0"".
+                                                                                                    Return String.Join("0", ss.Split("0"c).Select(Function(ss2) String.Join("#", ss2.Split("#"c).Select(Function(ss3) String.Join(".", ss3.Split("."c).Select(Function(ss4) String.Join(",", ss4.Split(","c).Select(Function(s) Chr(34) & s & Chr(34)))))))))
                                                                                                 End Function))
     End Function
 

@@ -177,7 +177,7 @@ Public MustInherit Class DomainBase(Of TCode As CodeBase)
                     ReloadCodes(connection)
                 End Using
             Else
-                GetCodeLoadMethod().Invoke(GetCodeLoadOptions(), sqlConn, sqlTrans)
+                m_Codes = GetCodeLoadMethod().Invoke(GetCodeLoadOptions(), sqlConn, sqlTrans).ToList()
             End If
         End If
     End Sub

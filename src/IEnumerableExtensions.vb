@@ -108,10 +108,10 @@ Public Module IEnumerableExtensions
                 ' Empty selections share hash 0 with any selection whose joined string also
                 ' hashes to 0.
                 If Not items.Any Then Return 0
-                ' Hash strings are concatenated in order, so order matters and boundaries are
-                ' lost: integers 1, 23 and 12, 3 both give "123". Unequal selections can thus
-                ' share a group, and a Nothing element throws here.
-                Return (From i In items Select s = i.GetHashCode.ToString).Aggregate(Function(agg, inc) agg + inc).GetHashCode
+                ' Hash codes are sorted and joined with commas, so the order of the values does not
+                ' matter and integers 1, 23 and 12, 3 give "1,23" and "3,12". A Nothing element
+                ' throws here.
+                Return (From i In items Select h = i.GetHashCode Order By h Select s = h.ToString).Aggregate(Function(agg, inc) agg + "," + inc).GetHashCode
             End Function
 
         ' Create a mapping from each calculated hash value to a list of items which generated it

@@ -6,9 +6,9 @@ Public Module StringBuilderExtensions
 
     <Extension()>
     Public Function ReplaceFirst(thisStringBuilder As StringBuilder, searchString As String, replaceString As String, count As Integer) As StringBuilder
-        ' Runs count + 1 passes, each replacing the earliest remaining match, so count 1 replaces
-        ' up to two. A replacement that contains searchString can be matched again.
-        For counter As Integer = 0 To count
+        ' Runs count passes, each replacing the earliest remaining match. A replacement that
+        ' contains searchString can be matched again.
+        For counter As Integer = 1 To count
             Dim index As Integer = thisStringBuilder.ToString.IndexOf(searchString)
             If (index <> -1) Then
                 thisStringBuilder.Replace(searchString, replaceString, index, searchString.Length)

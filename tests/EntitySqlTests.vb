@@ -114,6 +114,8 @@ Public Class EntitySqlTests
             Using table = noName.CreateAndPopulateFilterTable(conn)
                 Assert.Equal(4, CInt(Scalar(conn, "SELECT COUNT(*) FROM " & table.FilterTableName)))
             End Using
+            noName.KeyColumns = {Widget.NameDescriptor, Widget.PriceDescriptor}
+            Assert.Contains("(Name NVarChar(50) NOT NULL, Price Decimal(18, 2) NOT NULL)", noName.FilterTableQuery())
         End Using
     End Sub
     <Fact>
@@ -129,11 +131,12 @@ Public Class EntitySqlTests
             Assert.Equal({1, 2}, colours.Codes.Select(Function(c) c.CodeNumber).OrderBy(Function(n) n))
             Assert.Null(colours.GetCode(3))
 
-            m_Sql.Execute("UPDATE TestCode SET Name = 'Lime' WHERE DomainNumber = 7 AND CodeNumber = 2")
+            m_Sql.Execute("UPDATE TestCode SET Name = 'Lime' WHERE DomainNumber = 7 AND CodeNumber = 2; INSERT INTO TestCode (DomainNumber, CodeNumber, Name, Active) VALUES (7, 3, 'Blue', 1)")
             Dim green = colours.GetCode(2)
             colours.ReloadCodes(conn)
             Assert.Same(green, colours.GetCode(2))
             Assert.Equal("Lime", green.Name)
+            Assert.Equal("Blue", colours.GetCode(3).Name)
 
             colours.Name = "Colors"
             green.Name = "Olive"

@@ -71,7 +71,10 @@ Public Class ExportTests
     Public Sub X4_RowsExportToAnXlsxThroughEPPlus()
         Dim columns As New List(Of ExcelColumnEPPlus) From {
             New DataPropertyNameExcelColumnEPPlus(Person.NameDescriptor, 0),
-            New DataFunctionExcelColumnEPPlus(Of Person)("Age", GetType(Integer), "N0", 1, Function(p) p.Age, 80, True)}
+            New DataFunctionExcelColumnEPPlus(Of Person)("Age", GetType(Integer), "N0", 1, Function(p) p.Age, 80, True),
+            New DataFunctionExcelColumnEPPlus(Of Person)("Rate", GetType(Decimal), "N2", 2, Function(p) CDec(p.Age), 80, False),
+            New DataFunctionExcelColumnEPPlus(Of Person)("Quarter", GetType(Double), "F2", 3, Function(p) p.Age / 4, 80, False),
+            New DataFunctionExcelColumnEPPlus(Of Person)("Tenth", GetType(Double), "0.0", 4, Function(p) p.Age / 4, 80, False)}
         Dim people = {New Person With {.Name = "Ann", .Age = 30}, New Person With {.Name = "Bob", .Age = 41}}
         Dim content = people.SelectMany(Function(p, i) columns.Select(Function(c) New ExcelCellEPPlus(Of Person)(p, c.DefaultCellStyle, New ExcelRowFormattingEPPlus(i = 1, False, Color.Empty, Color.LightYellow), i, c.Index))).ToList
         Dim file = ExportRowsToExcelEPPlus(columns, content, showAfterGeneration:=False)
@@ -81,6 +84,7 @@ Public Class ExportTests
                 Assert.Equal({"Name", "Age"}, {1, 2}.Select(Function(c) sheet.Cells(1, c).Text))
                 Assert.Equal("Ann", sheet.Cells(2, 1).Value)
                 Assert.Equal(41.0, Convert.ToDouble(sheet.Cells(3, 2).Value))
+                Assert.Equal({"#,##0.00", "0.00", """""0"""".""""0"""""}, {3, 4, 5}.Select(Function(c) sheet.Cells(2, c).Style.Numberformat.Format))
                 Assert.True(sheet.Cells(3, 1).Style.Font.Bold)
                 Assert.False(sheet.Cells(2, 1).Style.Font.Bold)
             End Using

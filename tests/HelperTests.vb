@@ -10,6 +10,9 @@ Public Class HelperTests
         Assert.False("a@b.com;nope".IsValidEmailAddress())
         Assert.Equal("ababab", "ab".Repeat(3))
         Assert.Equal("x-y-z", New StringBuilder("x y z").ReplaceFirst(" ", "-", 2).ToString())
+        Assert.Equal("x-y z", New StringBuilder("x y z").ReplaceFirst(" ", "-", 1).ToString())
+        Dim pairs = {New Integer() {1, 23}, New Integer() {12, 3}, New Integer() {23, 1}}
+        Assert.Equal({2, 1}, pairs.GroupByHash(Function(p) p).Select(Function(g) Array.IndexOf(pairs, g.Last)))
         Assert.Equal(12, CsStrings.GetRandomString(12).Length)
     End Sub
 

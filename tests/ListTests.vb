@@ -59,6 +59,9 @@ Public Class ListTests
         AddHandler list.SortComplete, Sub(s, e) sortsCompleted += 1
         list.ReSort()
         Assert.Equal(1, sortsCompleted)
+        list.Insert(0, New Row With {.Size = 3})
+        Assert.Equal("a", list.Find("Name", "a").Name)
+        Assert.Equal(list.IndexOf(list.Find("Name", "a")), DirectCast(list, IBindingList).Find(TypeDescriptor.GetProperties(GetType(Row))("Name"), "a"))
     End Sub
 
     <Fact>

@@ -18,8 +18,9 @@ Public Class OfficeTests
     Private Shared Function GetColumns() As List(Of ExcelColumn)
         Return New List(Of ExcelColumn) From {
             New DataPropertyNameExcelColumn(New BusinessEntityPropertyDescriptor("Name", GetType(String)), 0),
-            New DataPropertyNameExcelColumn(New BusinessEntityPropertyDescriptor("Amount", GetType(Integer)), 1),
-            New DataPropertyNameExcelColumn(New BusinessEntityPropertyDescriptor("Due", GetType(Date)), 2)}
+            New DataPropertyNameExcelColumn(New BusinessEntityPropertyDescriptor("Amount", GetType(Integer)), 1, "N2"),
+            New DataPropertyNameExcelColumn(New BusinessEntityPropertyDescriptor("Due", GetType(Date)), 2),
+            New DataPropertyNameExcelColumn(New BusinessEntityPropertyDescriptor("Amount", SqlDbType.Int), 3)}
     End Function
 
     Private Shared Function GetContent(columns As List(Of ExcelColumn)) As List(Of ExcelCell(Of Row))
@@ -39,6 +40,8 @@ Public Class OfficeTests
                 Assert.Equal(12.0, Convert.ToDouble(sheet.Cells(2, 2).Value))
                 Assert.Equal(#2026-03-04#, DateTime.FromOADate(Convert.ToDouble(sheet.Cells(3, 3).Value)))
                 Assert.Equal("Second", sheet.Cells(3, 1).Value)
+                Assert.Equal("34", sheet.Cells(3, 4).Text)
+                Assert.Equal("#,##0.00", sheet.Cells(3, 2).Style.Numberformat.Format)
             End Using
         Finally
             File.Delete(path)

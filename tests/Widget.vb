@@ -166,6 +166,11 @@ Public Class WidgetLoadOptions
     Public Property UseNotName As Boolean
     Public Property NotName As String
     Public Property Linked As WidgetLoadOptions
+    Public Property KeyColumns As BusinessEntityPropertyDescriptor() = {Widget.IDDescriptor}
+
+    Public Function FilterTableQuery() As String
+        Return GetPopulatedQueryBuilder().GetCreateAndPopulateFilterTableQuery()
+    End Function
 
     Protected Overrides Function GetSqlCommand() As SqlCommand
         Return New SqlCommand
@@ -178,7 +183,7 @@ Public Class WidgetLoadOptions
     Protected Overrides Function GetPopulatedQueryBuilder() As LoadOptionsQueryBuilder
         Dim qb = MyBase.GetPopulatedQueryBuilder()
         qb.PrimaryTable = New LoadOptionsQueryBuilderTable With {.TableName = "Widget", .TableAlias = "w"}
-        qb.PrimaryKeyColumns.Add(Widget.IDDescriptor)
+        qb.PrimaryKeyColumns.AddRange(KeyColumns)
         qb.AddDateRangeFilter(Widget.MadeDescriptor, MadeRange)
         If UseNotName Then qb.AddNotEqualsFilter(Widget.NameDescriptor, NotName)
         If Linked IsNot Nothing Then qb.AddFilter("w.ID IN (SELECT ID FROM " & Linked.FilterTableName & ")")
