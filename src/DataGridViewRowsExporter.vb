@@ -670,7 +670,7 @@ Public Module DataGridViewRowsExporter
         ' For example, "0 kg" becomes ""0" kg" and "0.0" becomes ""0"".""0"".
         ' Numeric types with no format get Nothing.
         If String.IsNullOrEmpty(visualBasicFormat) Then Return Nothing
-        Dim cSharpFormats As IEnumerable(Of String) = visualBasicFormat.Replace("'", String.Empty).Split({";"c}).Select(Function(ss) String.Join("0", ss.Split("0"c).Select(Function(ss2) String.Join("#", ss2.Split("#"c).Select(Function(ss3) String.Join(".", ss3.Split("."c).Select(Function(ss4) String.Join(",", ss4.Split(","c).Select(Function(s) Chr(34) & s & Chr(34))))))))))
+        Dim cSharpFormats As IEnumerable(Of String) = visualBasicFormat.Replace("'", String.Empty).Split({";"c}).Select(Function(ss) Chr(34) & System.Text.RegularExpressions.Regex.Replace(ss, "[0#.,]", Function(m) Chr(34) & m.Value & Chr(34)) & Chr(34))
         Return String.Join(";", cSharpFormats)
     End Function
 

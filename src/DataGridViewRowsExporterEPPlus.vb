@@ -223,7 +223,7 @@ Public Module DataGridViewRowsExporterEPPlus
                                                                                                     ' quoted literal, and each ";" section is handled
                                                                                                     ' separately. For example, "#-0" becomes ""#"-"0"",
                                                                                                     ' and "0.0" becomes ""0"".""0"".
-                                                                                                    Return String.Join("0", ss.Split("0"c).Select(Function(ss2) String.Join("#", ss2.Split("#"c).Select(Function(ss3) String.Join(".", ss3.Split("."c).Select(Function(ss4) String.Join(",", ss4.Split(","c).Select(Function(s) Chr(34) & s & Chr(34)))))))))
+                                                                                                    Return Chr(34) & System.Text.RegularExpressions.Regex.Replace(ss, "[0#.,]", Function(m) Chr(34) & m.Value & Chr(34)) & Chr(34)
                                                                                                 End Function))
     End Function
 
